@@ -1,0 +1,27 @@
+Imports JALDETO.GUI
+
+
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class CGDCTrendValues2
+	Inherits CJaldetoAuxPrivateGUIComm
+
+	'required by Windows.Forms Form Designer
+	Private components As System.ComponentModel.IContainer
+
+	<System.Diagnostics.DebuggerNonUserCode()> _
+	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+		Try
+			If disposing AndAlso Not components Is Nothing Then
+				components.Dispose()
+			End If
+		Finally
+			MyBase.Dispose(disposing)
+		End Try
+	End Sub
+
+	<System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+		components = New System.ComponentModel.Container
+		Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+	End Sub
+
+End Class
