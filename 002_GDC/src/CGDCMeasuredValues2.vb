@@ -79,7 +79,7 @@ Partial Friend Class CGDCMeasuredValues2
         m_JALDETOMeasuredValues = New CMeasurementValue(m_ValidArgs, m_env)
         AddHandler m_JALDETOMeasuredValues.updateDataEvent, AddressOf Me.OnUpdateDataEvent
 
-        Windows.Forms.Control.Controls.Add(m_JALDETOMeasuredValues)
+        Me.Controls.Add(m_JALDETOMeasuredValues)
 
         m_JALDETOMeasuredValues.Dock = DockStyle.Fill
 
@@ -226,11 +226,11 @@ Partial Friend Class CGDCMeasuredValues2
             Next
             ' The old view is taken out before the new one is docked, so only one view fills
             ' the panel.
-            Windows.Forms.Control.Controls.Remove(m_JALDETOMeasuredValues)
+            Me.Controls.Remove(m_JALDETOMeasuredValues)
             m_JALDETOMeasuredValues = New CMeasurementValue(m_ValidArgs, m_env)
             AddHandler m_JALDETOMeasuredValues.updateDataEvent, AddressOf Me.OnUpdateDataEvent
 
-            Windows.Forms.Control.Controls.Add(m_JALDETOMeasuredValues)
+            Me.Controls.Add(m_JALDETOMeasuredValues)
             m_JALDETOMeasuredValues.Dock = DockStyle.Fill
             Dim l_index As Integer = 0
             ' The snapshot is refreshed last, so the next round compares against the values

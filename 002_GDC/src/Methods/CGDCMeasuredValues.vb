@@ -112,5 +112,8 @@ Namespace Methods
         End Sub
 #End Region
 
+        Public Sub OperationCompleted(ByVal a_Result As MIDETRA.DTM.PrivateFunctions.AsyncOperationResult) Implements MIDETRA.DTM.PrivateFunctions.IExternGUIControl.OperationCompleted
+        End Sub
+
     End Class
 End Namespace

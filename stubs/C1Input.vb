@@ -1,0 +1,59 @@
+' Stand-in for ComponentOne's date editor (C1.Win.C1Input.C1DateEdit): a text box that holds a
+' date and shows it in its CustomFormat.
+Imports System.Globalization
+
+Namespace C1.Win.C1Input
+
+    Public Enum FormatTypeEnum
+        DefaultFormat
+        CustomFormat
+    End Enum
+
+    <Flags()> Public Enum DropDownControlButtonFlags
+        None = 0
+        DropDown = 1
+    End Enum
+
+    Public Class C1DateEdit
+        Inherits TextBox
+
+        Private m_Value As Date = Date.Today
+        Private m_CustomFormat As String = "yyyy-MM-dd HH:mm"
+
+        Public Property FormatType() As FormatTypeEnum = FormatTypeEnum.CustomFormat
+        Public Property VisibleButtons() As DropDownControlButtonFlags
+
+        Public Property CustomFormat() As String
+            Get
+                Return m_CustomFormat
+            End Get
+            Set(ByVal value As String)
+                m_CustomFormat = value
+                Text = m_Value.ToString(m_CustomFormat, CultureInfo.InvariantCulture)
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' The date; set from a Date or from a text in CustomFormat. A text that is no date in that
+        ''' format leaves the value as it was.
+        ''' </summary>
+        Public Property Value() As Object
+            Get
+                Dim typed As Date
+                If Date.TryParseExact(Text, m_CustomFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, typed) Then m_Value = typed
+                Return m_Value
+            End Get
+            Set(ByVal value As Object)
+                If TypeOf value Is Date Then
+                    m_Value = CDate(value)
+                Else
+                    Dim parsed As Date
+                    If Not Date.TryParseExact(Convert.ToString(value), m_CustomFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, parsed) Then Exit Property
+                    m_Value = parsed
+                End If
+                Text = m_Value.ToString(m_CustomFormat, CultureInfo.InvariantCulture)
+            End Set
+        End Property
+    End Class
+
+End Namespace
