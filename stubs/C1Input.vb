@@ -16,12 +16,19 @@ Namespace C1.Win.C1Input
 
     Public Class C1DateEdit
         Inherits TextBox
+        Implements ComponentModel.ISupportInitialize
 
         Private m_Value As Date = Date.Today
         Private m_CustomFormat As String = "yyyy-MM-dd HH:mm"
 
         Public Property FormatType() As FormatTypeEnum = FormatTypeEnum.CustomFormat
         Public Property VisibleButtons() As DropDownControlButtonFlags
+
+        Public Sub BeginInit() Implements ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ComponentModel.ISupportInitialize.EndInit
+        End Sub
 
         Public Property CustomFormat() As String
             Get

@@ -201,12 +201,17 @@ Namespace HostStandIns
             End SyncLock
         End Function
 
+        ''' <summary>True between openConnection and closeConnection.</summary>
+        Public Property IsOpen() As Boolean
+
         Public Sub openConnection(Optional ByVal a_validate As TValidateType = TValidateType.vt_not_specified) Implements ICommunication.openConnection
             Console.WriteLine("[device] open connection")
+            IsOpen = True
         End Sub
 
         Public Sub closeConnection() Implements ICommunication.closeConnection
             Console.WriteLine("[device] close connection")
+            IsOpen = False
         End Sub
 
         Public Sub abortAllAsync() Implements ICommunication.abortAllAsync

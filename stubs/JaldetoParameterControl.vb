@@ -185,7 +185,11 @@ Namespace JALDETO.GUI.Controls
         Public Sub SetLanguage(ByVal a_Translator As CJaldetoPrivateGUITranslator) Implements ITranslatable.SetLanguage
             m_Translator = a_Translator
             If TranslatorKey <> "" Then Caption = a_Translator.GetEntry(TranslatorKey)
-            If IsSelection() Then Render()
+            ' The list's texts change with the language; the entry stays.
+            If IsSelection() Then
+                m_DeviceValue = TakeEntry()
+                Render()
+            End If
         End Sub
 
         Private Function IsSelection() As Boolean
