@@ -77,12 +77,14 @@ Namespace JALDETO.GUI
         Inherits UserControl
         Implements IExternGUIControl
 
-        Protected ReadOnly CaptionLabel As New Label With {.Dock = DockStyle.Top, .Height = 35, .Font = New Font(FontFamily.GenericSansSerif, 11, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft}
+        Protected ReadOnly CaptionLabel As New Label With {.Dock = DockStyle.Top, .Height = 35, .Font = New Font(FontFamily.GenericSansSerif, 11, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft, .Visible = False}
         Private m_FunctionArguments As New CFunctionArguments(Nothing)
         Private m_AppEnvironment As IAppEnvironment
         Private m_Translator As CJaldetoPrivateGUITranslator
         Private m_Communication As IKS.DTM.PrivateFunctions.ICommunication
         Private ReadOnly m_Counter As New CTransactionCounter
+        ''' <summary>The UI thread's context: the device's answers are handed on there, in order.</summary>
+        Private ReadOnly m_UIContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
 
         Public Event updateDataEvent As UpdateDataEventHandler Implements IExternGUIControl.updateDataEvent
         Public Event OpenDTMFunctionNodeRequestedEvent As OpenDTMFunctionNodeRequestedEventHandler Implements IExternGUIControl.OpenDTMFunctionNodeRequestedEvent
@@ -135,6 +137,7 @@ Namespace JALDETO.GUI
             End Get
             Set(ByVal value As String)
                 CaptionLabel.Text = value
+                CaptionLabel.Visible = value <> ""
             End Set
         End Property
 
@@ -153,16 +156,36 @@ Namespace JALDETO.GUI
             DetachCommunication()
             m_Communication = a_Communication
             If m_Communication Is Nothing Then Exit Sub
-            AddHandler m_Communication.ReadAsyncEvent, AddressOf ICommunication_ReadAsyncEvent
-            AddHandler m_Communication.WriteAsyncEvent, AddressOf ICommunication_WriteAsyncEvent
-            AddHandler m_Communication.ErrorAsyncEvent, AddressOf ICommunication_ErrorAsyncEvent
+            AddHandler m_Communication.ReadAsyncEvent, AddressOf OnReadAsyncEvent
+            AddHandler m_Communication.WriteAsyncEvent, AddressOf OnWriteAsyncEvent
+            AddHandler m_Communication.ErrorAsyncEvent, AddressOf OnErrorAsyncEvent
+        End Sub
+
+        Private Sub OnReadAsyncEvent(ByVal a_args As IReadItemEventArgs)
+            HandOn(Sub() ICommunication_ReadAsyncEvent(a_args))
+        End Sub
+
+        Private Sub OnWriteAsyncEvent(ByVal a_args As ICommunicationItemEventArgs)
+            HandOn(Sub() ICommunication_WriteAsyncEvent(a_args))
+        End Sub
+
+        Private Sub OnErrorAsyncEvent(ByVal a_args As ICommunicationItemEventArgs)
+            HandOn(Sub() ICommunication_ErrorAsyncEvent(a_args))
+        End Sub
+
+        Private Sub HandOn(ByVal a_handler As Action)
+            If m_UIContext Is Nothing Then
+                a_handler()
+            Else
+                m_UIContext.Post(Sub(state) a_handler(), Nothing)
+            End If
         End Sub
 
         Private Sub DetachCommunication()
             If m_Communication Is Nothing Then Exit Sub
-            RemoveHandler m_Communication.ReadAsyncEvent, AddressOf ICommunication_ReadAsyncEvent
-            RemoveHandler m_Communication.WriteAsyncEvent, AddressOf ICommunication_WriteAsyncEvent
-            RemoveHandler m_Communication.ErrorAsyncEvent, AddressOf ICommunication_ErrorAsyncEvent
+            RemoveHandler m_Communication.ReadAsyncEvent, AddressOf OnReadAsyncEvent
+            RemoveHandler m_Communication.WriteAsyncEvent, AddressOf OnWriteAsyncEvent
+            RemoveHandler m_Communication.ErrorAsyncEvent, AddressOf OnErrorAsyncEvent
             m_Communication = Nothing
         End Sub
 

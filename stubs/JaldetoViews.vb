@@ -10,6 +10,8 @@ Namespace JALDETO.Methods
 
         Protected ReadOnly Grid As New ListView With {.View = View.Details, .Dock = DockStyle.Fill, .FullRowSelect = True}
         Private m_Args() As IFunctionArgument
+        ''' <summary>Shows the arguments' current values, which the device's answers change.</summary>
+        Private WithEvents m_Refresh As New Timer With {.Interval = 500, .Enabled = True}
 
         Public Event updateDataEvent As UpdateDataEventHandler
 
@@ -37,6 +39,15 @@ Namespace JALDETO.Methods
             Next
         End Sub
 
+        Private Sub m_Refresh_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_Refresh.Tick
+            Dim row As Integer = 0
+            For Each arg As IFunctionArgument In m_Args
+                If arg Is Nothing Then Continue For
+                If row < Grid.Items.Count AndAlso Grid.Items(row).SubItems(1).Text <> arg.Value Then Grid.Items(row).SubItems(1).Text = arg.Value
+                row += 1
+            Next
+        End Sub
+
         Public Sub UpdateDataToExternalControl(ByVal a_parameters() As IFunctionArgument, ByVal a_env As IAppEnvironment)
             m_Args = a_parameters
             ShowValues()
@@ -49,6 +60,7 @@ Namespace JALDETO.Methods
         End Sub
 
         Public Function Close() As Boolean
+            m_Refresh.Stop()
             Return True
         End Function
 

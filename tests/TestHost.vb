@@ -72,7 +72,6 @@ Friend Class MethodHost
         m_Form.Controls.Add(Method.ExternControl)
         m_Form.Show()
         Method.UpdateDataToExternalControl(a_args, Env)
-        Application.DoEvents()
     End Sub
 
     Private Sub SyncLockAdd(ByVal a_write As String)
