@@ -174,6 +174,7 @@ Namespace HostStandIns
         Implements ICommunication
 
         Public Const UNKNOWN_ITEM_CODE As Byte = 2
+        Private Const ANSWER_TIME As Integer = 20
 
         Private ReadOnly m_Values As New Dictionary(Of String, String)
         Private ReadOnly m_Codes As New Dictionary(Of String, Byte)
@@ -264,6 +265,8 @@ Namespace HostStandIns
                         If m_Codes.ContainsKey(request.Key) Then code = m_Codes(request.Key)
                     End If
                 End SyncLock
+                ' A device takes a moment for each answer.
+                Thread.Sleep(ANSWER_TIME)
                 If Not known Then
                     Console.WriteLine("[device] error " & request.Key & ": unknown item")
                     RaiseEvent ErrorAsyncEvent(New CItemEventArgs(request.Key, "", UNKNOWN_ITEM_CODE, "unknown item"))

@@ -66,7 +66,7 @@ Namespace JALDETO.GUI.Controls
         Public ReadOnly CancelButton As New CJaldetoButton With {.Text = "Cancel", .TranslatorKey = "CAP_Cancel"}
         Private ReadOnly m_StepLabel As New Label With {.AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft}
         Private m_State As Integer
-        Private m_Steps As Integer = 1
+        Private m_Steps As Integer = 3
 
         Public Event StateChanged(ByVal sender As CJaldetoButton, ByVal NewState As Integer)
 

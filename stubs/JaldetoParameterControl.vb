@@ -149,7 +149,7 @@ Namespace JALDETO.GUI.Controls
                 m_FuncArg = value
                 If value IsNot Nothing Then
                     m_DeviceValue = value.Value
-                    If m_CaptionLabel.Text = "" OrElse m_CaptionLabel.Text = "Caption" Then m_CaptionLabel.Text = value.Name
+                    If value.Name <> "" Then m_CaptionLabel.Text = value.Name
                 End If
                 Render()
             End Set
@@ -184,7 +184,11 @@ Namespace JALDETO.GUI.Controls
 
         Public Sub SetLanguage(ByVal a_Translator As CJaldetoPrivateGUITranslator) Implements ITranslatable.SetLanguage
             m_Translator = a_Translator
-            If TranslatorKey <> "" Then Caption = a_Translator.GetEntry(TranslatorKey)
+            If TranslatorKey <> "" Then
+                Caption = a_Translator.GetEntry(TranslatorKey)
+            ElseIf m_FuncArg IsNot Nothing AndAlso m_FuncArg.Name <> "" Then
+                Caption = a_Translator.GetEntry(m_FuncArg.Name)
+            End If
             ' The list's texts change with the language; the entry stays.
             If IsSelection() Then
                 m_DeviceValue = TakeEntry()

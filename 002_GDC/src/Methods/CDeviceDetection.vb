@@ -248,7 +248,7 @@ Class CDeviceDetection
                             For CharIndex = 0 To ConditionalParts(1).Length - 1
                                 ' An index past the end of DetectStr throws. The Catch below turns
                                 ' that into False.
-                                If New String(DetectStr.ToCharArray, (CInt(ConditionalParts(FEATURE)) - 1 + FEATURE_OFFSET), 1) = New String(ConditionalParts(FEATURE_VALUE).ToCharArray, CharIndex, 1) Then
+                                If New String(DetectStr.ToCharArray, (CInt(ConditionalParts(CDeviceDetection.FEATURE)) - 1 + FEATURE_OFFSET), 1) = New String(ConditionalParts(FEATURE_VALUE).ToCharArray, CharIndex, 1) Then
                                     VExpected = True
                                     Exit For
                                 End If
