@@ -114,7 +114,6 @@ Namespace C1.Win.C1Chart
         Public Property Offset() As Integer
         Public Property Compass() As LabelCompassEnum
         Public Property TooltipText() As String = ""
-        Public Property Text() As String = ""
     End Class
 
     Public Class LabelsCollection

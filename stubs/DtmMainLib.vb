@@ -5,23 +5,14 @@ Namespace DtmMainLib.DtmMain
     Public MustInherit Class CDtmMainPrototypeHART
 
         Private ReadOnly m_InstallationPath As String
-        Private ReadOnly m_Flag As Boolean
-
         Protected Sub New(ByVal a_installationPath As String, ByVal a_flag As Boolean)
             m_InstallationPath = a_installationPath
-            m_Flag = a_flag
         End Sub
 
         ''' <summary>The DTM's install folder, handed in by the derived DTM.</summary>
         Public ReadOnly Property InstallationPath() As String
             Get
                 Return m_InstallationPath
-            End Get
-        End Property
-
-        Public ReadOnly Property Flag() As Boolean
-            Get
-                Return m_Flag
             End Get
         End Property
 

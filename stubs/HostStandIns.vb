@@ -195,13 +195,6 @@ Namespace HostStandIns
             Next
         End Sub
 
-        ''' <summary>The value the device holds for an item now.</summary>
-        Public Function ValueOf(ByVal a_item As String) As String
-            SyncLock m_Lock
-                Return If(m_Values.ContainsKey(a_item), m_Values(a_item), Nothing)
-            End SyncLock
-        End Function
-
         ''' <summary>True between openConnection and closeConnection.</summary>
         Public Property IsOpen() As Boolean
 

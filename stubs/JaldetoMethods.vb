@@ -190,30 +190,32 @@ Namespace JALDETO.GUI
         End Sub
 
         Public Sub ReadFromDevice(ByVal a_arg As IFunctionArgument)
-            ReadFromDevice(New IFunctionArgument() {a_arg})
+            Transact(New IFunctionArgument() {a_arg}, CTransactionCounter.eTransactionType.READ)
         End Sub
 
-        ''' <summary>Reads every argument that has a CommunicationItem, counting each read.</summary>
         Public Sub ReadFromDevice(ByVal a_args() As IFunctionArgument)
-            If m_Communication Is Nothing Then Exit Sub
-            For Each arg As IFunctionArgument In a_args
-                If arg Is Nothing OrElse String.IsNullOrEmpty(arg.CommunicationItem) Then Continue For
-                m_Counter.Add(arg.CommunicationItem, CTransactionCounter.eTransactionType.READ)
-                m_Communication.readAsync(arg.CommunicationItem)
-            Next
+            Transact(a_args, CTransactionCounter.eTransactionType.READ)
         End Sub
 
         Public Sub WriteToDevice(ByVal a_arg As IFunctionArgument)
-            WriteToDevice(New IFunctionArgument() {a_arg})
+            Transact(New IFunctionArgument() {a_arg}, CTransactionCounter.eTransactionType.WRITE)
         End Sub
 
-        ''' <summary>Writes every argument that has a CommunicationItem, counting each write.</summary>
         Public Sub WriteToDevice(ByVal a_args() As IFunctionArgument)
+            Transact(a_args, CTransactionCounter.eTransactionType.WRITE)
+        End Sub
+
+        ''' <summary>Reads or writes every argument that has a CommunicationItem, counting each.</summary>
+        Private Sub Transact(ByVal a_args() As IFunctionArgument, ByVal a_Type As CTransactionCounter.eTransactionType)
             If m_Communication Is Nothing Then Exit Sub
             For Each arg As IFunctionArgument In a_args
                 If arg Is Nothing OrElse String.IsNullOrEmpty(arg.CommunicationItem) Then Continue For
-                m_Counter.Add(arg.CommunicationItem, CTransactionCounter.eTransactionType.WRITE)
-                m_Communication.writeAsync(arg.CommunicationItem, arg.Value)
+                m_Counter.Add(arg.CommunicationItem, a_Type)
+                If a_Type = CTransactionCounter.eTransactionType.READ Then
+                    m_Communication.readAsync(arg.CommunicationItem)
+                Else
+                    m_Communication.writeAsync(arg.CommunicationItem, arg.Value)
+                End If
             Next
         End Sub
 

@@ -201,7 +201,6 @@ Namespace JALDETO.GUI.Controls
         End Function
 
         Private Sub CreateEditor()
-            Dim enabledBefore As Boolean = True
             If m_Editor IsNot Nothing Then
                 Controls.Remove(m_Editor)
                 m_Editor.Dispose()

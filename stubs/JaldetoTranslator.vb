@@ -37,12 +37,6 @@ Namespace JALDETO.GUI
             AddDictionaryFile(a_DictionaryFile, a_ReplaceEntries)
         End Sub
 
-        Public ReadOnly Property Language() As String
-            Get
-                Return m_Language
-            End Get
-        End Property
-
         Public Sub AddDictionaryFile(ByVal a_DictionaryFile As String)
             AddDictionaryFile(a_DictionaryFile, False)
         End Sub
