@@ -1,5 +1,6 @@
 ' Stand-in for ComponentOne's date editor (C1.Win.C1Input.C1DateEdit): a text box that holds a
-' date and shows it in its CustomFormat.
+' date and shows it in its CustomFormat; an entry that is no date in that format is put back to
+' the last valid date when it is left.
 Imports System.Globalization
 
 Namespace C1.Win.C1Input
@@ -61,6 +62,12 @@ Namespace C1.Win.C1Input
                 Text = m_Value.ToString(m_CustomFormat, CultureInfo.InvariantCulture)
             End Set
         End Property
+
+        ''' <summary>Leaves the text as the date it holds in CustomFormat, the last valid one when the entry is none.</summary>
+        Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+            Text = CDate(Value).ToString(m_CustomFormat, CultureInfo.InvariantCulture)
+            MyBase.OnLeave(e)
+        End Sub
     End Class
 
 End Namespace

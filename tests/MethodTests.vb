@@ -13,12 +13,17 @@ Public Class MethodTests
             Dim clock As TextBox = host.Find(Of TextBox)("C1DateEdit")
             Assert.True(host.WaitFor(Function() clock.Text = "2024-12-16 14:05"))
             Assert.False(host.Device.IsOpen)
-            clock.Text = "2025-01-02 03:04"
-            host.Click("BtnApply")
-            Assert.True(host.WaitFor(Function() host.Writes.Count = 1))
-            Assert.Equal("RTC_RAW=E907010203040000", host.Writes(0))
+            For Each typed As String In {"2025-01-02 03:04", "2025-1x-31 23:59"}
+                clock.Focus()
+                clock.Text = typed
+                host.Find(Of Button)("BtnApply").Focus()
+                host.Click("BtnApply")
+            Next
+            ' The mistyped date is put back to the last valid one when the entry is left.
+            Assert.True(host.WaitFor(Function() host.Writes.Count = 2))
+            Assert.Equal({"RTC_RAW=E907010203040000", "RTC_RAW=E907010203040000"}, host.Writes)
             Assert.Equal("E907010203040000", host.Arguments(0).Value)
-            Assert.Equal("Set date and time|Are you sure?", host.Env.Messages.Single())
+            Assert.Equal("Set date and time|Are you sure?", host.Env.Messages.Distinct().Single())
             host.Click("BtnGetPCDateTime")
             Assert.StartsWith(Now.ToString("yyyy-MM-dd"), clock.Text)
         End Using
