@@ -117,6 +117,12 @@ Public Class ViewTests
             output.RangeMin = 0
             output.RangeMax = 90
             Assert.Equal({4.0, 18.4}, {CurrentAt(output, -5.5), CurrentAt(output, 5)})
+            ' The 4 mA, 20 mA and error-current lines and their markers span the new axis, -6 to 5.
+            Dim chart As C1Chart = DirectCast(output.Controls(0), C1Chart)
+            Assert.Equal({-6.0, 5.0}, {Math.Round(chart.ChartArea.AxisX.Min, 6), Math.Round(chart.ChartArea.AxisX.Max, 6)})
+            Dim ends() As Double = {chart.ChartArea.AxisX.Min, chart.ChartArea.AxisX.Max}
+            Assert.All(chart.ChartGroups(0).ChartData.SeriesList.Take(3), Sub(line) Assert.Equal(ends, {line.X(0), line.X(1)}))
+            Assert.Equal({ends(0), ends(0), ends(1)}, chart.ChartLabels.LabelsCollection.Select(Function(l) l.AttachMethodData.X))
             output.CurrentMax = 17
             Assert.Equal(17.0, CurrentAt(output, 5))
         End Using

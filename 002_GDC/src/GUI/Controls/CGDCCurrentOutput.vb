@@ -86,16 +86,6 @@ Public Class CGDCCurrentOutput
 
         SeriesList = GetSeriesLists()
 
-        ' These read AxisX.Min and AxisX.Max, which are only reassigned at the end of this method.
-        ' The horizontal lines and markers therefore span the bounds left by the previous call.
-        SetCurrentRangeSeries()
-        SetErrorCurrentSeries()
-
-        ' The reference lines are added first, so the two curves end up at indices 3 and 4 of the
-        ' series list.
-        Me.C1Chart1.ChartGroups(0).ChartData.SeriesList.Add(SeriesList(0))
-        Me.C1Chart1.ChartGroups(0).ChartData.SeriesList.Add(SeriesList(1))
-
         Dim Ydist As Double
         Dim XMinScale As Double
         Dim XMaxScale As Double
@@ -115,6 +105,16 @@ Public Class CGDCCurrentOutput
             Me.C1Chart1.ChartArea.AxisX.Max = XMaxScale
             Me.C1Chart1.ChartArea.AxisX.Min = XMinScale
         End If
+
+        ' These read AxisX.Min and AxisX.Max, so the horizontal lines and markers span the axis
+        ' just assigned.
+        SetCurrentRangeSeries()
+        SetErrorCurrentSeries()
+
+        ' The reference lines are added first, so the two curves end up at indices 3 and 4 of the
+        ' series list.
+        Me.C1Chart1.ChartGroups(0).ChartData.SeriesList.Add(SeriesList(0))
+        Me.C1Chart1.ChartGroups(0).ChartData.SeriesList.Add(SeriesList(1))
     End Sub
 
     ''' <summary>
