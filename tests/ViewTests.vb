@@ -32,9 +32,12 @@ Public Class ViewTests
 
     <Fact>
     Public Sub G8_MeasuredValuesShowTheGroupsWhoseDependenciesHoldAndKeepUnknownOnes()
-        Using host As New MethodHost("Methods.CGDCMeasuredValues", GroupArgs())
-            Assert.Equal("MV FLOW FLOW_MODE PRESS PRESS_MODE", Shown(DirectCast(host.Method.ExternControl, CMeasurementValue)))
+        Using host As New MethodHost("Methods.CGDCMeasuredValues", GroupArgs(), ModeTwoDevice)
+            Dim view As CMeasurementValue = DirectCast(host.Method.ExternControl, CMeasurementValue)
+            Assert.Equal("MV FLOW FLOW_MODE PRESS PRESS_MODE", Shown(view))
             Assert.Equal({"DTM master data error|Selector SEL_GONE not found."}, host.Env.Messages)
+            ' The view shows the device's value of FLOW's item.
+            Assert.True(host.WaitFor(Function() view.Controls.OfType(Of ListView)().Single().Items(1).SubItems(1).Text = "12.5"))
         End Using
     End Sub
 
@@ -61,11 +64,15 @@ Public Class ViewTests
 
     <Fact>
     Public Sub G9_TrendValuesKeepEveryUpdate()
-        Using host As New MethodHost("Methods.CGDCTrendValues", GroupArgs())
+        Using host As New MethodHost("Methods.CGDCTrendValues", GroupArgs(), ModeTwoDevice)
             Dim trend As CTrendViewer = DirectCast(host.Method.ExternControl, CTrendViewer)
+            ' A column of the device's values for each of two rounds, then one for the frame's update.
+            Assert.True(host.WaitFor(Function() trend.History.Where(Function(values) values(1) = "12.5").Count() = 2))
             host.Arguments(9).Value = "7.5"
             host.Method.UpdateDataToExternalControl(host.Arguments, host.Env)
-            Assert.Equal({"0", "0", "7.5"}, trend.History.Select(Function(values) values(1)))
+            Dim flow() As String = trend.History.Select(Function(values) values(1)).ToArray()
+            Assert.Equal("0", flow(0))
+            Assert.Equal({"12.5", "12.5", "7.5"}, flow.SkipWhile(Function(v) v = "0"))
             Assert.Equal("MV FLOW FLOW_MODE PRESS PRESS_MODE", Shown(trend))
         End Using
     End Sub
