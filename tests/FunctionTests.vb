@@ -30,7 +30,7 @@ Public Class FunctionTests
         Assert.Equal("415a", CallFunction("RAW2String", a, m_env))
         Assert.Equal(TParameterFlags.None, a(2).ParameterFlags)
         a(1).Value = "A" & ControlChars.Tab
-        Assert.Equal("419", CallFunction("RAW2String", a, m_env))
+        Assert.Equal("4109", CallFunction("RAW2String", a, m_env))
         Assert.Equal(TParameterFlags.IS_INVALID, a(2).ParameterFlags)
     End Sub
 
@@ -45,6 +45,8 @@ Public Class FunctionTests
         Dim a() As IFunctionArgument = Args("414243", "", "5", "A..Z")
         Assert.True(CBool(CallFunction("CheckRange", a, m_env)))
         Assert.Equal("ABC", a(1).Value)
+        a(0).Value = "412E43"
+        Assert.False(CBool(CallFunction("CheckRange", a, m_env)))
         a(0).Value = "41426364"
         Assert.False(CBool(CallFunction("CheckRange", a, m_env)))
         Assert.Equal(TParameterFlags.IS_INVALID, a(0).ParameterFlags)

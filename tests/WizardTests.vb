@@ -62,7 +62,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G1_SimulationRefusesAnInvalidEntryAndReportsBadDependencies()
+    Public Sub G1_SimulationRefusesAnInvalidEntryReportsBadDependenciesAndEndsOnAWriteError()
         Dim args As List(Of IFunctionArgument) = SimulationArgs(FlowBlock, TemperatureBlock)
         args(5).Value = "SEL_GONE;1"
         args(16).Value = "SEL_MODE"
@@ -77,11 +77,19 @@ Public Class WizardTests
             Assert.Equal("Simulation|The simulation value is invalid.", host.Env.Messages.Last())
             Assert.Empty(host.Writes)
         End Using
+        Using host As New MethodHost("Methods.CGDCSimulation", SimulationArgs(FlowBlock, TemperatureBlock).ToArray(), SimulationDevice.Skip(2).ToArray())
+            Dim shown() As CSimulationParamControl = Blocks(host)
+            shown(1).SimulationButton.PerformClick()
+            Assert.True(host.WaitFor(Function() shown(0).Enabled))
+            Assert.StartsWith("Communication Error|Error reading/writing SIM_TEMP", host.Env.Messages.Last())
+            Assert.Equal("Start", shown(1).SimulationButton.Text)
+            Assert.False(host.Device.IsOpen)
+        End Using
     End Sub
 
     <Fact>
     Public Sub G2_Simulation2EnablesAfterTheFirstReadRebuildsForTheSelectorAndWrites()
-        Dim args As List(Of IFunctionArgument) = SimulationArgs(FlowBlock, TemperatureBlock, PressureBlock)
+        Dim args As List(Of IFunctionArgument) = SimulationArgs(FlowBlock, TemperatureBlock, PressureBlock, {"SEL_MODE;2", "104;X", "1", "%.1f", "", "1", "SIM_BAD", "False"})
         args.AddRange({Arg("", "SJ_PARAM_START"), Arg("MODE_R", "1", "MODE"), Arg("", "SJ_PARAM_END")})
         Using host As New MethodHost("CGDCSimulation2", args.ToArray(), SimulationDevice)
             Assert.False(Blocks(host)(0).SimulationButton.Enabled)
@@ -106,7 +114,7 @@ Public Class WizardTests
     End Function
 
     Private Shared ReadOnly CalibrationDevice() As String = {"ZERO_READ" & vbTab & "0.75", "ZERO_WRITE" & vbTab & "0.5", "SPAN_READ" & vbTab & "12.25", "SPAN_COPY" & vbTab & "0", "BUSY_READ" & vbTab & "1" & vbTab & "32",
-                                                          "SLOW_READ" & vbTab & "0" & vbTab & "13", "_STATE_BYTE" & vbTab & "64", "1116_12_0" & vbTab & "0", "1116_12_1" & vbTab & "0", "1116_12_2" & vbTab & "192", "1116_12_3" & vbTab & "63", "1117_12" & vbTab & "0"}
+                                                          "SLOW_READ" & vbTab & "0" & vbTab & "13", "LONG_READ" & vbTab & "2200" & vbTab & "13", "_STATE_BYTE" & vbTab & "64", "1116_12_0" & vbTab & "0", "1116_12_1" & vbTab & "0", "1116_12_2" & vbTab & "192", "1116_12_3" & vbTab & "63", "1117_12" & vbTab & "0"}
 
     ''' <summary>Next, the row's entry in the selection list, Next; returns when the step's answer is in.</summary>
     Private Shared Sub RunRow(ByVal a_host As MethodHost, ByVal a_entry As Integer)
@@ -177,7 +185,7 @@ Public Class WizardTests
 
     <Fact>
     Public Sub G3_CalibrationPollsADelayedAnswerAndShowsBusyAndTimeout()
-        Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H11;LBL_Slow;SLOW_READ;;;;", "H11;LBL_Busy;BUSY_READ;;;;"), CalibrationDevice)
+        Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H11;LBL_Slow;SLOW_READ;;;;", "H11;LBL_Busy;BUSY_READ;;;;", "H11;LBL_Long;LONG_READ;;;;"), CalibrationDevice)
             RunRow(host, 0)
             Assert.True(host.WaitFor(Function() Editor(host).Visible))
             Assert.Equal("1.5", Editor(host).Value)
@@ -185,11 +193,16 @@ Public Class WizardTests
             RunRow(host, 1)
             Assert.Equal("The device is busy.", MessageLine(host))
             Assert.False(Bar(host).NextButton.Enabled)
+            Bar(host).CancelButton.PerformClick()
+            RunRow(host, 2)
+            Assert.True(host.WaitFor(Function() Editor(host).Visible))
         End Using
         Dim stuck() As String = CalibrationDevice.Select(Function(line) If(line.StartsWith("_STATE_BYTE"), "_STATE_BYTE" & vbTab & "0", line)).ToArray()
         Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H11;LBL_Slow;SLOW_READ;;;;", "H11;LBL_Other;ZERO_READ;;;;"), stuck)
             RunRow(host, 0)
             Assert.True(host.WaitFor(Function() MessageLine(host) = "Timeout: the calibration failed.", 6))
+            host.Settle()
+            Assert.Equal("Timeout: the calibration failed.", MessageLine(host))
             Assert.False(Editor(host).Visible)
         End Using
     End Sub

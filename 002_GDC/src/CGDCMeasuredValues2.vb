@@ -224,9 +224,10 @@ Partial Friend Class CGDCMeasuredValues2
             For I As Integer = 0 To m_InitialArgsList.Length - 1
                 m_ValidArgs(I) = m_InitialArgsList(I).ValidArg
             Next
-            ' The old view is taken out before the new one is docked, so only one view fills
-            ' the panel.
+            ' The old view is taken out and released before the new one is docked, so only one
+            ' view fills the panel.
             Me.Controls.Remove(m_JALDETOMeasuredValues)
+            m_JALDETOMeasuredValues.Dispose()
             m_JALDETOMeasuredValues = New CMeasurementValue(m_ValidArgs, m_env)
             AddHandler m_JALDETOMeasuredValues.updateDataEvent, AddressOf Me.OnUpdateDataEvent
 

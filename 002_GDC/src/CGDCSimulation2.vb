@@ -320,7 +320,7 @@ Friend Class CGDCSimulation2
             Return Temp_SV
         Else
             ' ParamType is a structure, so Nothing returns its default value (ArgsID 0, empty
-            ' caption, SimCmd Nothing), and the caller still adds it.
+            ' caption, SimCmd Nothing), which the caller leaves out.
             Return Nothing
         End If
 
@@ -397,7 +397,8 @@ Friend Class CGDCSimulation2
                     ' f_index now points at the first argument after SIM_VALUE_START, which is
                     ' where NewSimValue reads the value block.
                     f_index += 1
-                    depSimCol.Add(NewSimValue(f_index, a_args))
+                    Dim SimValue As ParamType = NewSimValue(f_index, a_args)
+                    If Not (SimValue.SimCmd Is Nothing) Then depSimCol.Add(SimValue)
                 End If
 
                 ' Skips the rest of the value block up to the next group or the end marker.
@@ -411,7 +412,8 @@ Friend Class CGDCSimulation2
             ' Without a SIMULATION list there are no dependencies, so exactly one value is taken
             ' from the block after SIM_VALUE_START.
             f_index = ArgIndex(a_args, "SIM_VALUE_START") + 1
-            depSimCol.Add(NewSimValue(f_index, a_args))
+            Dim SimValue As ParamType = NewSimValue(f_index, a_args)
+            If Not (SimValue.SimCmd Is Nothing) Then depSimCol.Add(SimValue)
         End If
         Return depSimCol
     End Function
@@ -517,6 +519,10 @@ Friend Class CGDCSimulation2
         ' m_parameters, and the snapshot is renewed so the same change does not rebuild twice.
         If SelectorChanged(m_SelectorArray, m_Selectors) Then
 
+            Dim Old_SimCtrl As GUI.Controls.CSimulationParamControl
+            For Each Old_SimCtrl In m_SimulationCtrls
+                Old_SimCtrl.Dispose()
+            Next
             ParamPanel.Controls.Clear()
 
             m_SimulationValues = DependentSimValues(m_parameters, m_env)

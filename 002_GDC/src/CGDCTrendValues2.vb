@@ -247,6 +247,7 @@ Public Class CGDCTrendValues2
 			Next
 
 			Me.Controls.Remove(m_JALDETOTrendValues)
+			m_JALDETOTrendValues.Dispose()
 			m_JALDETOTrendValues = New CTrendViewer(m_ValidArgs, m_env)
 			AddHandler m_JALDETOTrendValues.updateDataEvent, AddressOf OnUpdateDataEvent
 			Me.Controls.Add(m_JALDETOTrendValues)

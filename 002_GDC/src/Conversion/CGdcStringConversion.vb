@@ -53,8 +53,8 @@ Public Class CGdcStringConversion
                 Next
 
                 For i = 0 To a_byte.Length - 1
-                    ' Format "x" does not pad, so bytes below &H10 give a single digit.
-                    sb.Append(a_byte(i).ToString("x"))
+                    ' Format "x2" pads to two digits, so a tab gives "09".
+                    sb.Append(a_byte(i).ToString("x2"))
                 Next
                 Output = sb.ToString()
 
@@ -80,15 +80,15 @@ Public Class CGdcStringConversion
         For cnt_1 = 0 To (ValString.Length - 1)
             For cnt_2 = 0 To (Default_Values.Value.Length - 1)
                 ' A range takes four characters from cnt_2 on, hence the bound. Its two ends are
-                ' compared by character code.
+                ' compared by character code, and its characters are then skipped.
                 If cnt_2 <= (Default_Values.Value.Length - 4) AndAlso String.Compare(Default_Values.Value.Substring(cnt_2 + 1, 2), "..") = 0 Then
                     For cnt_3 = Convert.ToInt32(CChar(Default_Values.Value.Substring(cnt_2, 1))) To Convert.ToInt32(CChar(Default_Values.Value.Substring((cnt_2 + 3), 1)))
                         If ValString.Substring(cnt_1, 1) = Chr(cnt_3) Then
                             Flag_Compare = True
-                            cnt_2 = cnt_2 + 3
                             Exit For
                         End If
                     Next
+                    cnt_2 = cnt_2 + 3
                 Else
                     If ValString.Substring(cnt_1, 1) = Default_Values.Value.Substring(cnt_2, 1) Then
                         Flag_Compare = True

@@ -933,7 +933,7 @@ Namespace Methods
                             m_DelayTime = m_EndTime.ToFileTime - m_ActualTime.ToFileTime
 
                             m_ProgressCtrl.Visible = True
-                            m_ProgressCtrl.Maximum = CType(IIf(m_DelayTime < Integer.MaxValue, _
+                            m_ProgressCtrl.Maximum = CType(If(m_DelayTime < Integer.MaxValue, _
                                                          CType(m_DelayTime, Int32), _
                                                          Integer.MaxValue), Int32)
                             m_ProgressCtrl.Value = 0
@@ -972,7 +972,7 @@ Namespace Methods
                                     'Comparison of m_RemainingPeriod with ProgressBar.Maximum in order to check for the case that the remaining time period becomes lesser 
                                     'a small time period than the watch if (m_RemainingPeriod >>> ProgressBar.Maximum), but after some operations 
                                     'the remaining time period is less than the maximum time period
-                                    m_ProgressCtrl.Value = CType(CInt(IIf(m_RemainingPeriod < Integer.MaxValue And _
+                                    m_ProgressCtrl.Value = CType(CInt(If(m_RemainingPeriod < Integer.MaxValue AndAlso _
                                                                       CInt(m_RemainingPeriod) <= m_ProgressCtrl.Maximum, _
                                                                       CInt(m_RemainingPeriod), _
                                                                       Integer.MaxValue)), Int32)
@@ -992,6 +992,9 @@ Namespace Methods
                                 If m_method_active Then
                                     WriteMessage(m_Message, "MSG_Timeout_CalibrationFailed", FontStyle.Bold, System.Drawing.Color.Red)
                                     m_DelayedResponse = False
+                                    ' The calibration bytes still to come are not taken; the
+                                    ' method is active again once started anew.
+                                    m_method_active = False
                                 End If
 
                             End If

@@ -313,7 +313,8 @@ Friend Class CGDCSimulation
                     End While
 
                     d_Index += 1
-                    SV_Parameter.Add(NewSimValue(d_Index, a_args))
+                    Dim SimVal As ParamType = NewSimValue(d_Index, a_args)
+                    If Not SimVal.SimCmd Is Nothing Then SV_Parameter.Add(SimVal)
                 End If
 
 
@@ -338,7 +339,8 @@ _putCheck:
             ' Without dependencies only one value is shown. ArgIndex gives 0 when SIM_VALUE_START
             ' is missing, so this then reads from index 1.
             d_Index = ArgIndex(a_args, "SIM_VALUE_START") + 1
-            SV_Parameter.Add(NewSimValue(d_Index, a_args))
+            Dim SimVal As ParamType = NewSimValue(d_Index, a_args)
+            If Not SimVal.SimCmd Is Nothing Then SV_Parameter.Add(SimVal)
         End If
         Return SV_Parameter
 
@@ -366,8 +368,8 @@ _putCheck:
             Return SimVal
         Else
 
-            ' ParamType is a Structure, so this yields a default value with ArgsID 0 and no
-            ' caption, not a null reference. The caller adds it like any other.
+            ' ParamType is a Structure, so this yields a default value with ArgsID 0, no
+            ' caption and no SimCmd, not a null reference. The caller leaves it out.
             Return Nothing
 
         End If
@@ -526,11 +528,14 @@ _putCheck:
             Invoke(New ErrorAsyncEvent(AddressOf ICommunication_ErrorAsyncEvent), New Object() {a_args})
         Else
             ' Pending transfers are aborted and the connection is closed before the error is
-            ' shown.
+            ' shown. A failed simulation write then ends the run as its last completion does,
+            ' which restores the controls.
             If Not ICommunication Is Nothing Then
                 ICommunication.abortAllAsync()
                 ICommunication.closeConnection()
             End If
+            m_simulation_Continuously = False
+            ICommunication_WriteAsyncEvent(a_args)
 
             AppEnvironment.ShowMessage( _
             "Error reading/writing " & a_args.Item & Chr(13) + Chr(10) & _

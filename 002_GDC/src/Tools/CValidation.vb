@@ -228,10 +228,10 @@ Public Class CValidation
     ''' SetFlag("Valval.Value", Bit)
     ''' </summary>
     Public Shared Function SetFlag(ByVal a_args() As IFunctionArgument, ByVal a_env As IAppEnvironment) As Boolean
-        ' 2 ^ n is a Double, so bit 3 gives 8 and an IntValue of 5 becomes 13. From bit 31 up,
-        ' CInt throws OverflowException, which is not caught here. Negative bits round to 0 and
-        ' set nothing.
-        Dim flag As Integer = CInt(2 ^ a_args(1).IntValue)
+        ' 2 ^ n is a Double, so bit 3 gives 8 and an IntValue of 5 becomes 13. Bit 31 is the sign
+        ' bit, Integer.MinValue. From bit 32 up, CInt throws OverflowException, which is not caught
+        ' here. Negative bits round to 0 and set nothing.
+        Dim flag As Integer = If(a_args(1).IntValue = 31, Integer.MinValue, CInt(2 ^ a_args(1).IntValue))
         a_args(0).IntValue = a_args(0).IntValue Or flag
         Return True
     End Function

@@ -472,6 +472,8 @@ Public Class CGDCCurrentOutput
         gr.FillPolygon(sb, New Drawing.Point() {New Drawing.Point(0, 0), _
                                  New Drawing.Point(a_size - 1, CInt(a_size / 2)), _
                                  New Drawing.Point(0, a_size - 1)})
+        sb.Dispose()
+        gr.Dispose()
         Return bm
     End Function
 
@@ -482,7 +484,8 @@ Public Class CGDCCurrentOutput
         gr.FillPolygon(sb, New Drawing.Point() {New Drawing.Point(a_size - 1, 0), _
                                  New Drawing.Point(0, CInt(a_size / 2)), _
                                  New Drawing.Point(a_size - 1, a_size - 1)})
-
+        sb.Dispose()
+        gr.Dispose()
         Return bm
     End Function
 
