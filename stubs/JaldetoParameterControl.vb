@@ -20,16 +20,10 @@ Namespace JALDETO.GUI.Controls
         Implements ITranslatable
 
         Public Enum e_ParamType
-            value = 0
             PARAM_VALUE = 0
-            PT_VALUE = 0
-            comboBox = 1
             PARAM_COMBOBOX = 1
-            PT_COMBOBOX = 1
             Combo_Box = 1
-            [sTring] = 2
             PARAM_STRING = 2
-            PT_STRING = 2
             StringEdit = 3
             Ctrl_Selection = 4
         End Enum
@@ -37,14 +31,12 @@ Namespace JALDETO.GUI.Controls
         Public Enum e_DataState
             VALID = 0
             INVALID = 1
-            ds__invalid = 1
-            DS_Invalid = 1
         End Enum
 
         Private ReadOnly m_CaptionLabel As New Label With {.AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft}
         Private ReadOnly m_UnitLabel As New Label With {.AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft}
         Private m_Editor As Control
-        Private m_ControlType As e_ParamType = e_ParamType.value
+        Private m_ControlType As e_ParamType = e_ParamType.PARAM_VALUE
         Private m_Edit As String = ""
         Private m_Conversion As Double = 1
         Private m_Splitter1Pos As Integer = 40
@@ -197,7 +189,7 @@ Namespace JALDETO.GUI.Controls
         End Sub
 
         Private Function IsSelection() As Boolean
-            Return m_ControlType = e_ParamType.comboBox OrElse m_ControlType = e_ParamType.Ctrl_Selection
+            Return m_ControlType = e_ParamType.PARAM_COMBOBOX OrElse m_ControlType = e_ParamType.Ctrl_Selection
         End Function
 
         Private Sub CreateEditor()
@@ -269,7 +261,7 @@ Namespace JALDETO.GUI.Controls
         End Function
 
         Private Function DeviceToShown(ByVal a_device As String) As String
-            If m_ControlType = e_ParamType.sTring OrElse m_ControlType = e_ParamType.StringEdit Then Return a_device
+            If m_ControlType = e_ParamType.PARAM_STRING OrElse m_ControlType = e_ParamType.StringEdit Then Return a_device
             If m_ConversionMethod IsNot Nothing Then Return CallConversion(1, a_device)
             Dim d As Double
             If Not Double.TryParse(a_device, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return a_device
@@ -280,7 +272,7 @@ Namespace JALDETO.GUI.Controls
 
         ''' <summary>Nothing when the shown text can't be taken.</summary>
         Private Function ShownToDevice(ByVal a_shown As String) As String
-            If m_ControlType = e_ParamType.sTring OrElse m_ControlType = e_ParamType.StringEdit Then
+            If m_ControlType = e_ParamType.PARAM_STRING OrElse m_ControlType = e_ParamType.StringEdit Then
                 Return If(a_shown.Length <= StringLength, a_shown, Nothing)
             End If
             Dim d As Double

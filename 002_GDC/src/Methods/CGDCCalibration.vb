@@ -142,11 +142,11 @@ Namespace Methods
             m_Editor.Edit = Me.FunctionArguments(2).Value
             Select Case Me.FunctionArguments(3).Value
                 Case "VALUE"
-                    m_Editor.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PT_VALUE
+                    m_Editor.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_VALUE
                 Case "COMBOBOX"
-                    m_Editor.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PT_COMBOBOX
+                    m_Editor.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_COMBOBOX
                 Case "STRING"
-                    m_Editor.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PT_STRING
+                    m_Editor.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_STRING
             End Select
             m_Editor.Location = New Drawing.Point(CTRL_LEFT, 75)
             m_Editor.Visible = True
@@ -376,7 +376,7 @@ Namespace Methods
                         Dim data_state As JALDETO.GUI.Controls.CParameterControl.e_DataState
                         data_state = m_Editor.DataState
                         ' An invalid editor value blocks both the write and the Next button.
-                        If (data_state <> JALDETO.GUI.Controls.CParameterControl.e_DataState.DS_Invalid) Then
+                        If (data_state <> JALDETO.GUI.Controls.CParameterControl.e_DataState.INVALID) Then
                             m_Editor.Enabled = False
                             WriteMessage(m_Message, "MSG_QuitMethod", FontStyle.Regular, System.Drawing.Color.Black)
                             Me.FunctionArguments(1).Value = m_Editor.Value
@@ -412,7 +412,7 @@ Namespace Methods
                     CJaldetoProgressBar1.NextButton.enabled = True
                     Dim data_state As JALDETO.GUI.Controls.CParameterControl.e_DataState
                     data_state = m_Editor.DataState
-                    If (data_state <> JALDETO.GUI.Controls.CParameterControl.e_DataState.DS_Invalid) Then
+                    If (data_state <> JALDETO.GUI.Controls.CParameterControl.e_DataState.INVALID) Then
                         m_Editor.Enabled = False
                         WriteMessage(m_Message, "MSG_QuitMethod", FontStyle.Regular, System.Drawing.Color.Black)
                         Me.FunctionArguments(1).Value = m_Editor.Value

@@ -420,11 +420,11 @@ _putCheck:
             ' Any other class string leaves ControlType as the control had it.
             Select Case Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 2).Value
                 Case "VALUE"
-                    m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.value
+                    m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_VALUE
                 Case "COMBOBOX"
-                    m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.comboBox
+                    m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_COMBOBOX
                 Case "STRING"
-                    m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.sTring
+                    m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_STRING
             End Select
 
             m_SimulationCtrls(ctrlIndex).SimCmd = DirectCast(SV_Parameter(i), ParamType).SimCmd
@@ -618,7 +618,7 @@ _putCheck:
         If Not m_simulation_Continuously Then
             ' Nothing is written while the value is invalid, and the confirmation is asked before
             ' each start.
-            If (Not sender.ParamCtr.DataState = JALDETO.GUI.Controls.CParameterControl.e_DataState.ds__invalid) Then
+            If (Not sender.ParamCtr.DataState = JALDETO.GUI.Controls.CParameterControl.e_DataState.INVALID) Then
 
                 Dim temp As DialogResult = AppEnvironment.ShowMessage( _
                     Translator.GetEntry("MSG_Sim_will_impact_output"), _
