@@ -114,10 +114,10 @@ Friend Class CGDCSimulation2
         Me.Translator.AddDictionaryFile("DTMDataModel")
         Me.Translator.RunTranslation(Me.AppEnvironment.Language)
 
-        Dim j, j3 As Integer
+        Dim j, index As Integer
         If ListAvailable("SELECTOR_START") Then
-            For j3 = ArgIndex(Me.FunctionArguments, "SELECTOR_START") + 1 To ArgIndex(Me.FunctionArguments, "SELECTOR_END") - 1
-                m_Selectors.Add(Me.FunctionArguments(j3))
+            For index = ArgIndex(Me.FunctionArguments, "SELECTOR_START") + 1 To ArgIndex(Me.FunctionArguments, "SELECTOR_END") - 1
+                m_Selectors.Add(Me.FunctionArguments(index))
 
             Next
         End If
@@ -144,8 +144,8 @@ Friend Class CGDCSimulation2
 
         SetLanguage(a_env.Language)
         If ListAvailable("SJ_PARAM_START") Then
-            For j3 = ArgIndex(Me.FunctionArguments, "SJ_PARAM_START") + 1 To ArgIndex(Me.FunctionArguments, "SJ_PARAM_END") - 1
-                m_SJ_Param_Args_Col.Add(Me.FunctionArguments(j3))
+            For index = ArgIndex(Me.FunctionArguments, "SJ_PARAM_START") + 1 To ArgIndex(Me.FunctionArguments, "SJ_PARAM_END") - 1
+                m_SJ_Param_Args_Col.Add(Me.FunctionArguments(index))
 
             Next
         End If
@@ -337,9 +337,9 @@ Friend Class CGDCSimulation2
         Dim IDInfo() As String
         Dim DependInfo() As String
         Dim Dependency_Valid As Boolean
-        Dim ivalidated As Boolean
+        Dim selectorFound As Boolean
         Dim i As Integer
-        Dim temp As Boolean
+        Dim valueFound As Boolean
         'isSimulation2 Block
         If ListAvailable("SIMULATION_START") Then
             f_index = ArgIndex(a_args, "SIMULATION_START") + 1
@@ -356,26 +356,26 @@ Friend Class CGDCSimulation2
                         ' Every line of a group must hold for the value to be offered.
                         IDInfo = a_args(f_index).Value.Split(CChar(";"))
                         DependInfo = IDInfo(1).Split(CChar(","))
-                        ivalidated = False
+                        selectorFound = False
                         For Each Curr_Selector In m_Selectors
                             If Curr_Selector.ID = IDInfo(0) Then
 
-                                temp = False
+                                valueFound = False
                                 For i = 0 To DependInfo.Length - 1
                                     If Curr_Selector.IntValue = CInt(DependInfo(i)) Then
-                                        temp = True
+                                        valueFound = True
                                         Exit For
                                     End If
                                 Next
-                                Dependency_Valid = Dependency_Valid And temp
+                                Dependency_Valid = Dependency_Valid And valueFound
                                 f_index += 1
-                                ivalidated = True
+                                selectorFound = True
                                 Exit For
                             End If
                         Next
                         ' An unknown selector ID is reported, but it does not make the group
                         ' invalid, so its value is still offered.
-                        If Not ivalidated Then
+                        If Not selectorFound Then
                             f_index += 1
                             AppEnvironment.ShowMessage(String.Format(Translator.GetEntry("MSG_SelectorNotFound"), IDInfo(0).ToString), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                         End If

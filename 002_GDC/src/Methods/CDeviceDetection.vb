@@ -204,7 +204,7 @@ Class CDeviceDetection
             Dim FeatureValue, i, j, k, l, m, CharIndex, StartFeatureIndex, NextFeatureIndex As Integer
             Dim ConditionOk As Boolean
             Dim FeatureParts() As String
-            Dim Feature As String
+            Dim Condition As String
             Dim VExpected As Boolean
 
             Try
@@ -239,16 +239,16 @@ Class CDeviceDetection
                         Next
                         ConditionOk = True
                         For m = 0 To FeatureConditions.Count - 1
-                            Feature = CStr(FeatureConditions.Item(m))
+                            Condition = CStr(FeatureConditions.Item(m))
                             ' A condition is "feature;chars". Feature number f maps to character
                             ' index f+4 of DetectStr, so feature 1 is index 5. The condition holds
                             ' if that character equals any one of chars.
-                            ConditionalParts = Feature.Split(";")
+                            ConditionalParts = Condition.Split(";")
                             VExpected = False
                             For CharIndex = 0 To ConditionalParts(1).Length - 1
                                 ' An index past the end of DetectStr throws. The Catch below turns
                                 ' that into False.
-                                If New String(DetectStr.ToCharArray, (CInt(ConditionalParts(CDeviceDetection.FEATURE)) - 1 + FEATURE_OFFSET), 1) = New String(ConditionalParts(FEATURE_VALUE).ToCharArray, CharIndex, 1) Then
+                                If New String(DetectStr.ToCharArray, (CInt(ConditionalParts(FEATURE)) - 1 + FEATURE_OFFSET), 1) = New String(ConditionalParts(FEATURE_VALUE).ToCharArray, CharIndex, 1) Then
                                     VExpected = True
                                     Exit For
                                 End If

@@ -93,7 +93,7 @@ Namespace Methods
 			' a_parameters(2) and m_ValidArgs(1) = a_parameters(5).
 			If m_ValidArgs.Length = m_InitialArgsList.Length Then
 				For i As Integer = 0 To m_ValidArgs.Length - 1
-					m_ValidArgs(i) = a_parameters(m_InitialArgsList(i).ArgIndex) ' Muss pource updated werden
+					m_ValidArgs(i) = a_parameters(m_InitialArgsList(i).ArgIndex)
 				Next
 			End If
 			m_JALDETOTrendValues.UpdateDataFromExternalControl(m_ValidArgs, m_env)

@@ -33,15 +33,15 @@ Partial Friend Class CHartUnits
 
         ' Get all CommItems
         Dim i_count As Integer = 0
-        Dim fa_GDCsa As MIDETRA.DTM.PrivateFunctions.IFunctionArgument
-        For Each fa_GDCsa In Me.FunctionArguments
+        Dim argument As MIDETRA.DTM.PrivateFunctions.IFunctionArgument
+        For Each argument In Me.FunctionArguments
             i_count = i_count + 1
             ' The counter is bumped before the test, so after Exit For it holds the index just
             ' past the marker; with the marker at index 3, copying starts at index 4.
-            If String.Compare(fa_GDCsa.Value, "DISPLAY_UNITS_START") = 0 Then
+            If String.Compare(argument.Value, "DISPLAY_UNITS_START") = 0 Then
                 Exit For
             End If
-        Next fa_GDCsa
+        Next argument
         Dim i_upperBound As Integer = 0
         ' The body runs before the first check, so the START marker must be followed by at least
         ' one item before DISPLAY_UNITS_END.
@@ -55,12 +55,12 @@ Partial Friend Class CHartUnits
 
         'Store all 'HART_DEFAULT_UNITS_START' CommItems
         i_count = 0
-        For Each fa_GDCsa In Me.FunctionArguments
+        For Each argument In Me.FunctionArguments
             i_count = i_count + 1
-            If String.Compare(fa_GDCsa.Value, "HART_DEFAULT_UNITS_START") = 0 Then
+            If String.Compare(argument.Value, "HART_DEFAULT_UNITS_START") = 0 Then
                 Exit For
             End If
-        Next fa_GDCsa
+        Next argument
         i_upperBound = 0
         Do
             ReDim Preserve TransGroupDefault(i_upperBound)
@@ -72,12 +72,12 @@ Partial Friend Class CHartUnits
 
         'Store all 'HART_UNITS_START' CommItems
         i_count = 0
-        For Each fa_GDCsa In Me.FunctionArguments
+        For Each argument In Me.FunctionArguments
             i_count = i_count + 1
-            If String.Compare(fa_GDCsa.Value, "HART_UNITS_START") = 0 Then
+            If String.Compare(argument.Value, "HART_UNITS_START") = 0 Then
                 Exit For
             End If
-        Next fa_GDCsa
+        Next argument
         ' The HART section is a list of pairs: a HART unit argument, then the name of the display
         ' comm item it takes its value from. The cursor moves by 2, so the END marker must sit
         ' right after a complete pair.
@@ -120,7 +120,6 @@ Partial Friend Class CHartUnits
         Friend HARTUnit As MIDETRA.DTM.PrivateFunctions.IFunctionArgument
         Friend CommItemDispUnit As String
     End Class
-    Private Test As C_GDC2HART
 
     Private m_PreviousState As Integer = 0
     Private m_method_active As Boolean = False
@@ -226,9 +225,7 @@ Partial Friend Class CHartUnits
         ' through a delegate with the same signature.
         If Me.InvokeRequired Then
             Dim d As New ErrorAsyncEvent(AddressOf Me.ICommunication_ErrorAsyncEvent)
-            Dim p(0) As Object
-            p(0) = a_args
-            Me.Invoke(d, p)
+            Me.Invoke(d, New Object() {a_args})
         Else
             ' The connection is closed on any error. A message is shown only when a response code
             ' is present, and the base handler runs even if this block throws.
@@ -251,9 +248,7 @@ Partial Friend Class CHartUnits
     Protected Overrides Sub ICommunication_ReadAsyncEvent(ByVal a_args As IReadItemEventArgs)
         If Me.InvokeRequired Then
             Dim d As New ReadAsyncEvent(AddressOf Me.ICommunication_ReadAsyncEvent)
-            Dim p(0) As Object
-            p(0) = a_args
-            Me.Invoke(d, p)
+            Me.Invoke(d, New Object() {a_args})
         Else
             Try
                 If Not Me.ICommunication Is Nothing Then
@@ -261,17 +256,17 @@ Partial Friend Class CHartUnits
                         Case 0
                             ' No Exit For here: every HART unit mapped to the same display item
                             ' receives the value.
-                            For Each Test As C_GDC2HART In GDC2HART
-                                If a_args.Item = Test.CommItemDispUnit Then
-                                    Test.HARTUnit.Value = a_args.Value
+                            For Each unitMap As C_GDC2HART In GDC2HART
+                                If a_args.Item = unitMap.CommItemDispUnit Then
+                                    unitMap.HARTUnit.Value = a_args.Value
                                 End If
                             Next
                         Case 1 'Load defaults
-                            For Each Test As C_GDC2HART In GDC2HART
+                            For Each unitMap As C_GDC2HART In GDC2HART
                                 ' A default is matched by the HART item's name with "_32" replaced
                                 ' by "_37"; only the first match is set.
-                                If a_args.Item = Replace(Test.HARTUnit.CommunicationItem, "_32", "_37") Then
-                                    Test.HARTUnit.Value = a_args.Value
+                                If a_args.Item = Replace(unitMap.HARTUnit.CommunicationItem, "_32", "_37") Then
+                                    unitMap.HARTUnit.Value = a_args.Value
                                     Exit For
                                 End If
                             Next
@@ -291,15 +286,9 @@ Partial Friend Class CHartUnits
     Protected Overrides Sub ICommunication_WriteAsyncEvent(ByVal a_args As MIDETRA.DTM.PrivateFunctions.ICommunicationItemEventArgs)
         If Me.InvokeRequired Then
             Dim d As New WriteAsyncEvent(AddressOf Me.ICommunication_WriteAsyncEvent)
-            Dim p(0) As Object
-            p(0) = a_args
-            Me.Invoke(d, p)
+            Me.Invoke(d, New Object() {a_args})
         Else
-            Try
-            Catch ex As Exception
-            Finally
-                MyBase.ICommunication_WriteAsyncEvent(a_args)
-            End Try
+            MyBase.ICommunication_WriteAsyncEvent(a_args)
         End If
     End Sub
 
