@@ -11,8 +11,6 @@ Friend Class CGDCSimulation2
     Private Const SV_VALUE_OFFSET As Integer = 0
     ''' <summary>
     ''' These are offsets from the first argument of a value block (ArgsID).
-    ''' CreateSimulationValueControls uses the literals +2, +3 and +4 for class, edit and
-    ''' conversion, so these must stay in step.
     ''' </summary>
     Private Const SV_USER_DEFINED_CAPTION_OFFSET As Integer = 1
     Private Const SV_SIM_CMD_OFFSET As Integer = 5
@@ -110,8 +108,8 @@ Friend Class CGDCSimulation2
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
         m_env = a_env
         SetPrivateDialogBehaviour()
-        Me.Translator.AddDictionaryFile("GDCLibDictionary")
-        Me.Translator.AddDictionaryFile("DTMDataModel")
+        Me.Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
+        Me.Translator.AddDictionaryFile(CLibTypes.DATA_MODEL_DICTIONARY_FILE_NAME)
         Me.Translator.RunTranslation(Me.AppEnvironment.Language)
 
         Dim j, index As Integer
@@ -231,22 +229,23 @@ Friend Class CGDCSimulation2
                 m_SimulationCtrls(j).UserDefinedCaption = CType(SV_Parameter(i), ParamType).UserDefinedCaption
                 m_SimulationCtrls(j).ParamCtr.Caption = Translator.GetEntry(m_SimulationCtrls(j).UserDefinedCaption)
             End If
-            ' An empty ID marks the +4 argument as a plain factor held in DoubleValue. Otherwise
-            ' conversion goes through TemperatureConversion with the +4 and +3 arguments.
-            If String.Compare(FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + 4).ID, "") = 0 Then
-                m_SimulationCtrls(j).ParamCtr.Conversion = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + 4).DoubleValue
+            ' An empty ID marks the conversion argument as a plain factor held in DoubleValue.
+            ' Otherwise conversion goes through TemperatureConversion with the conversion and edit
+            ' arguments.
+            If String.Compare(FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + SV_CONV_FACTOR_OFFSET).ID, "") = 0 Then
+                m_SimulationCtrls(j).ParamCtr.Conversion = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + SV_CONV_FACTOR_OFFSET).DoubleValue
             Else
                 Dim SV_convert(1) As IKS.DTM.PrivateFunctions.IFunctionArgument
-                SV_convert(0) = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + 4)
-                SV_convert(1) = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + 3)
+                SV_convert(0) = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + SV_CONV_FACTOR_OFFSET)
+                SV_convert(1) = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + SV_EDIT_OFFSET)
                 m_SimulationCtrls(j).ParamCtr.SetConversionMethodInfo("GDCLib.dll", "TemperatureConversion", SV_convert)
             End If
             m_SimulationCtrls(j).ParamCtr.AppEnv = Me.AppEnvironment
             m_SimulationCtrls(j).ParamCtr.FuncArg = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID)
-            m_SimulationCtrls(j).ParamCtr.Edit = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + 3).Value
+            m_SimulationCtrls(j).ParamCtr.Edit = FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + SV_EDIT_OFFSET).Value
             ' Only these three class values set ControlType. Any other leaves the control's
             ' default.
-            Select Case FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + 2).Value
+            Select Case FunctionArguments(CType(SV_Parameter(i), ParamType).ArgsID + SV_CLASS_OFFSET).Value
                 Case "VALUE"
                     m_SimulationCtrls(j).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_VALUE
                 Case "COMBOBOX"
@@ -304,7 +303,7 @@ Friend Class CGDCSimulation2
         Dim Temp_SV As ParamType = Nothing
         Dim determ_SV As Integer = 0
         'Splits up the selector ID into parts of one selector
-        IDInfo = m_Args(SELECTOR_ID + index).ID.Split(CChar(";"))
+        IDInfo = m_Args(SV_VALUE_OFFSET + index).ID.Split(CChar(";"))
         ' Accepts an ID with one part, or with three parts whose middle part is "_PARAMETER". The
         ' first part must be an integer or CInt throws.
         If IDInfo.Length = 3 AndAlso String.Compare(IDInfo(1), "_PARAMETER") = 0 Then

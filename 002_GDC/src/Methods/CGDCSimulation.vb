@@ -14,8 +14,8 @@ Friend Class CGDCSimulation
 
         'This call is required by the Windows Form Designer.
         InitializeComponent()
-        Translator.AddDictionaryFile("GDCLibDictionary")
-        Translator.AddDictionaryFile("DTMDataModel")
+        Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
+        Translator.AddDictionaryFile(CLibTypes.DATA_MODEL_DICTIONARY_FILE_NAME)
         Translator.RunTranslation(AppEnvironment.Language)
 
         m_args = a_args
@@ -205,7 +205,7 @@ Friend Class CGDCSimulation
         ' arguments give 3 values, and any remainder is dropped by the integer division.
         For i As Integer = 0 To a_args.Length() \ SV_STRUCT_SIZE - 1
             SimVal = New ParamType
-            SimVal.ParamID = Me.FunctionArguments(0 + i * SV_STRUCT_SIZE).ID
+            SimVal.ParamID = Me.FunctionArguments(SV_VALUE_OFFSET + i * SV_STRUCT_SIZE).ID
             SimVal.ArgsID = Parameter_ID(a_args, a_env, SimVal.ParamID)
             SimVal.UserDefinedCaption = Me.FunctionArguments(SV_USER_DEFINED_CAPTION_OFFSET + i * SV_STRUCT_SIZE).Value
             SimVal.SimCmd = Me.FunctionArguments(SV_SIM_CMD_OFFSET + i * SV_STRUCT_SIZE)
@@ -351,15 +351,15 @@ _putCheck:
 
         Dim IDArr() As String
 
-        IDArr = m_Args(0 + index).ID.Split(";"c)
+        IDArr = m_Args(SV_VALUE_OFFSET + index).ID.Split(";"c)
 
         ' Accepted IDs are either a plain number such as "42" or three parts with "_PARAMETER" in
         ' the middle. IDArr(0) is converted to Integer implicitly, so a non-numeric ID throws.
         If ((IDArr.Length = 3 AndAlso String.Compare(IDArr(1), "_PARAMETER") = 0) Or _
         (IDArr.Length = 1)) Then
             SimVal.ParamID = IDArr(0)
-            ' ArgsID is the index of the record's first entry. The SV_*_OFFSET constants and the
-            ' literal +2, +3 and +4 in CreateSimulationValueControls are counted from it.
+            ' ArgsID is the index of the record's first entry. The SV_*_OFFSET constants are
+            ' counted from it.
             SimVal.ArgsID = index
             SimVal.UserDefinedCaption = m_Args(SV_USER_DEFINED_CAPTION_OFFSET + index).Value
             SimVal.SimCmd = m_Args(SV_SIM_CMD_OFFSET + index)
@@ -402,12 +402,12 @@ _putCheck:
             ' An empty ID at the conversion entry means its DoubleValue is a fixed factor.
             ' Otherwise the conversion entry and the edit entry are passed to
             ' TemperatureConversion.
-            If String.Compare(Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 4).ID, "") = 0 Then
-                m_SimulationCtrls(ctrlIndex).ParamCtr.Conversion = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 4).DoubleValue
+            If String.Compare(Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + SV_CONV_FACTOR_OFFSET).ID, "") = 0 Then
+                m_SimulationCtrls(ctrlIndex).ParamCtr.Conversion = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + SV_CONV_FACTOR_OFFSET).DoubleValue
             Else
                 tmp_args = New IKS.DTM.PrivateFunctions.IFunctionArgument(1) {}
-                tmp_args(0) = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 4)
-                tmp_args(1) = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 3)
+                tmp_args(0) = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + SV_CONV_FACTOR_OFFSET)
+                tmp_args(1) = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + SV_EDIT_OFFSET)
                 m_SimulationCtrls(ctrlIndex).ParamCtr.SetConversionMethodInfo("GDCLib.dll", "TemperatureConversion", tmp_args)
             End If
 
@@ -415,10 +415,10 @@ _putCheck:
             m_SimulationCtrls(ctrlIndex).ParamCtr.AppEnv = AppEnvironment
             m_SimulationCtrls(ctrlIndex).ParamCtr.FuncArg = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID)
 
-            m_SimulationCtrls(ctrlIndex).ParamCtr.Edit = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 3).Value
+            m_SimulationCtrls(ctrlIndex).ParamCtr.Edit = Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + SV_EDIT_OFFSET).Value
 
             ' Any other class string leaves ControlType as the control had it.
-            Select Case Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + 2).Value
+            Select Case Me.FunctionArguments(DirectCast(SV_Parameter(i), ParamType).ArgsID + SV_CLASS_OFFSET).Value
                 Case "VALUE"
                     m_SimulationCtrls(ctrlIndex).ParamCtr.ControlType = JALDETO.GUI.Controls.CParameterControl.e_ParamType.PARAM_VALUE
                 Case "COMBOBOX"

@@ -116,11 +116,10 @@ End_test:
                     ReDim Preserve l_initMVStruct(oldLength)
                     Dim help As Integer
                     For help = 0 To STRUCT_LENGTH - 1
-                        ' Positions Length-8 to Length-1 are the slots just added, and 8 equals
-                        ' STRUCT_LENGTH.
-                        l_initMVStruct(l_initMVStruct.Length - 8 + help) = New StartArgs
-                        l_initMVStruct(l_initMVStruct.Length - 8 + help).ValidArg = a_args(l_index + help)
-                        l_initMVStruct(l_initMVStruct.Length - 8 + help).ArgIndex = l_index + help
+                        ' Positions Length-STRUCT_LENGTH to Length-1 are the slots just added.
+                        l_initMVStruct(l_initMVStruct.Length - STRUCT_LENGTH + help) = New StartArgs
+                        l_initMVStruct(l_initMVStruct.Length - STRUCT_LENGTH + help).ValidArg = a_args(l_index + help)
+                        l_initMVStruct(l_initMVStruct.Length - STRUCT_LENGTH + help).ArgIndex = l_index + help
                     Next
                 End If
                 ' Invalid groups are skipped whole. Stopping on MV_END ends the outer loop.
