@@ -45,7 +45,7 @@ Partial Friend Class CGDCMeasuredValues2
         ' confirmation.
         Me.SetPrivateDialogBehaviour()
 
-        Me.Translator.AddDictionaryFile("GDCLibDictionary")
+        Me.Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
         Me.Translator.RunTranslation(a_env.Language)
         SetLanguage(a_env.Language)
 

@@ -52,7 +52,7 @@ Public Class CGDCTrendValues2
 		m_env = a_env
 		SetPrivateDialogBehaviour()
 
-		Translator.AddDictionaryFile("GDCLibDictionary")
+		Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
 		Translator.RunTranslation(a_env.Language)
 		SetLanguage(a_env.Language)
 

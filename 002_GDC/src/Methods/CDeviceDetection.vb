@@ -81,7 +81,7 @@ Class CDeviceDetection
         ' argument.
         m_StartIndex = 4
         m_StopIndex = a_args.GetUpperBound(0)
-        Me.Translator.AddDictionaryFile("GDCLibDictionary")
+        Me.Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
         Me.Translator.RegisterCtrl(Conv_Number)
         Me.Translator.RunTranslation(Me.AppEnvironment.Language)
         Me.m_ComponentsInitialized = True

@@ -77,8 +77,8 @@ Namespace Methods
             'Fügen Sie die Initialisierungsanweisungen nach dem InitializeComponent()-Aufruf ein.
 
             ' add the DTM data model to the translator
-            Me.Translator.AddDictionaryFile("DTMDataModel")
-            Me.Translator.AddDictionaryFile("GDCLibDictionary")
+            Me.Translator.AddDictionaryFile(CLibTypes.DATA_MODEL_DICTIONARY_FILE_NAME)
+            Me.Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
             Me.Translator.RunTranslation(Me.AppEnvironment.Language)
 
             '------------------------------

@@ -21,7 +21,7 @@ Namespace Methods
         Public Sub New(ByVal a_args() As MIDETRA.DTM.PrivateFunctions.IFunctionArgument, ByVal a_env As MIDETRA.DTM.PrivateFunctions.IAppEnvironment)
 
             m_env = a_env
-            m_Translator = New JALDETO.GUI.CJaldetoPrivateGUITranslator(a_env, "GDCLibDictionary", False)
+            m_Translator = New JALDETO.GUI.CJaldetoPrivateGUITranslator(a_env, CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME, False)
             m_Translator.RunTranslation(a_env.Language)
             SetLanguage(a_env.Language)
             ' The groups are resolved once here, and this variant does not resolve them again when

@@ -29,7 +29,7 @@ Namespace Methods
 
 		Public Sub New(ByVal a_args() As IFunctionArgument, ByVal a_env As IAppEnvironment)
 			m_env = a_env
-			m_Translator = New CJaldetoPrivateGUITranslator(m_env, "GDCLibDictionary", False)
+			m_Translator = New CJaldetoPrivateGUITranslator(m_env, CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME, False)
 			m_Translator.RunTranslation(m_env.Language)
 			SetLanguage(m_env.Language)
 			m_InitialArgsList = CGdcMVUtils.ValidMeasuredValues(a_args, a_env, m_Translator)

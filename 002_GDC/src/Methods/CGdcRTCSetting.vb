@@ -44,7 +44,7 @@ Public Class CGdcRTCSetting
 
         ' The dictionary must be loaded before RunTranslation so the registered controls get their
         ' captions.
-        Me.Translator.AddDictionaryFile("GDCLibDictionary")
+        Me.Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
 
         'registration of translator control
         Me.Translator.RegisterCtrl(Me.BtnGetPCDateTime)

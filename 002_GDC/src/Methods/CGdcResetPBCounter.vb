@@ -20,7 +20,7 @@ Public Class CGdcResetPBCounter
         InitializeComponent()
         a_args(0).IntValue = 1
 
-        Me.Translator.AddDictionaryFile("GDCLibDictionary")
+        Me.Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
         Me.Translator.RegisterCtrl(Me.CJaldetoButtonReset)
         Me.Translator.RegisterCtrl(Me.Lbl_CounterReset)
 

@@ -96,7 +96,7 @@ Partial Friend Class CHartUnits
         Loop While String.Compare(Me.FunctionArguments(i_count).Value, "HART_UNITS_END") <> 0
 
         'Register and run the translation
-        Translator.AddDictionaryFile("GDCLibDictionary")
+        Translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
         Translator.RegisterCtrl(CDisplayHART)
         Translator.RegisterCtrl(CLoadDefaults)
         Translator.RegisterCtrl(CPressNextToCopy)

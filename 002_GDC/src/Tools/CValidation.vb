@@ -26,7 +26,7 @@ Public Class CValidation
         'Device type check (Check if current GDC is compatible with the loaded revision)
         If (CInt(a_args(0).DefaultValue) > CInt(a_args(0).Value)) Then
             Dim translator As New CJaldetoPrivateGUITranslator(a_env)
-            translator.AddDictionaryFile("GDCLibDictionary")
+            translator.AddDictionaryFile(CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME)
             translator.RunTranslation(a_env.Language)
             a_env.ShowMessage(translator.GetEntry("MSG_InvalidDeviceType"), translator.GetEntry("CAP_InvalidDeviceType"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
             Return False
@@ -40,7 +40,7 @@ Public Class CValidation
     Public Shared Function ValidateCNumber(ByVal a_args() As IFunctionArgument, ByVal a_env As IAppEnvironment) As Boolean
 
         Try
-            Dim Translator As New CJaldetoPrivateGUITranslator(a_env, "GDCLibDictionary", False)
+            Dim Translator As New CJaldetoPrivateGUITranslator(a_env, CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME, False)
             Translator.RunTranslation(a_env.Language)
             ' Only online verification compares argument 0 with argument 1. In every other action,
             ' argument 0 is copied into argument 1 and the check passes.
@@ -75,7 +75,7 @@ Public Class CValidation
         Dim ParameterDependencyValueIndex As Integer
         Dim Selector_Args As New Collection
         Dim IsSelectorAlreadyFound As Boolean, CurrentFunctionArgument As IFunctionArgument
-        Dim Translator As New CJaldetoPrivateGUITranslator(a_env, "GDCLibDictionary", False)
+        Dim Translator As New CJaldetoPrivateGUITranslator(a_env, CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME, False)
 
         Translator.RunTranslation(a_env.Language)
         ' Arguments strictly between the SELECTOR_START and SELECTOR_END markers are the selectors
@@ -243,7 +243,7 @@ Public Class CValidation
     ''' <returns>False if the CT is locked during online verification, otherwise True</returns>
     Public Shared Function CheckCTProtection(ByVal a_args() As IFunctionArgument, ByVal a_env As IAppEnvironment) As Boolean
         Try
-            Dim Translator As New CJaldetoPrivateGUITranslator(a_env, "GDCLibDictionary", False)
+            Dim Translator As New CJaldetoPrivateGUITranslator(a_env, CLibTypes.GDC_LIB_DICTIONARY_FILE_NAME, False)
             Translator.RunTranslation(a_env.Language)
             ' AndAlso reads the lock bit only during online verification, so every other action
             ' passes.
