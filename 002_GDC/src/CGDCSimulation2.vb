@@ -213,7 +213,6 @@ Friend Class CGDCSimulation2
         Dim loc As Point
         loc.X = 8
         loc.Y = 40
-        ReDim m_SimulationCtrls(0)
         ReDim m_SimulationCtrls(SV_Parameter.Count - 1)
         Dim i As Integer
         Dim j As Integer
@@ -303,7 +302,7 @@ Friend Class CGDCSimulation2
         Dim Temp_SV As ParamType = Nothing
         Dim determ_SV As Integer = 0
         'Splits up the selector ID into parts of one selector
-        IDInfo = m_Args(SV_VALUE_OFFSET + index).ID.Split(CChar(";"))
+        IDInfo = m_Args(SV_VALUE_OFFSET + index).ID.Split(";"c)
         ' Accepts an ID with one part, or with three parts whose middle part is "_PARAMETER". The
         ' first part must be an integer or CInt throws.
         If IDInfo.Length = 3 AndAlso String.Compare(IDInfo(1), "_PARAMETER") = 0 Then
@@ -353,8 +352,8 @@ Friend Class CGDCSimulation2
                         ' A dependency line reads "selectorID;v1,v2,...". For example, "7;1,3"
                         ' holds only while the selector with ID "7" currently has IntValue 1 or 3.
                         ' Every line of a group must hold for the value to be offered.
-                        IDInfo = a_args(f_index).Value.Split(CChar(";"))
-                        DependInfo = IDInfo(1).Split(CChar(","))
+                        IDInfo = a_args(f_index).Value.Split(";"c)
+                        DependInfo = IDInfo(1).Split(","c)
                         selectorFound = False
                         For Each Curr_Selector In m_Selectors
                             If Curr_Selector.ID = IDInfo(0) Then
@@ -376,7 +375,7 @@ Friend Class CGDCSimulation2
                         ' invalid, so its value is still offered.
                         If Not selectorFound Then
                             f_index += 1
-                            AppEnvironment.ShowMessage(String.Format(Translator.GetEntry("MSG_SelectorNotFound"), IDInfo(0).ToString), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                            AppEnvironment.ShowMessage(String.Format(Translator.GetEntry("MSG_SelectorNotFound"), IDInfo(0)), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                         End If
 
                     End While

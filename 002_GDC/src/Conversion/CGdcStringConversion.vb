@@ -36,7 +36,7 @@ Public Class CGdcStringConversion
 
                 Dim a_byte() As Byte = {}
                 Dim sb As New System.Text.StringBuilder
-                Dim Output As String, i As Integer
+                Dim i As Integer
 
                 ' The check only sets or clears the flag; the hex is returned either way.
                 If StringValidation(a_args(4), a_args(1).Value) Then
@@ -56,8 +56,6 @@ Public Class CGdcStringConversion
                     ' Format "x2" pads to two digits, so a tab gives "09".
                     sb.Append(a_byte(i).ToString("x2"))
                 Next
-                Output = sb.ToString()
-
                 Return sb.ToString()
             End If
 

@@ -162,7 +162,6 @@ Namespace Methods
             m_SelectionCtrl.ComboBox.Width = m_SelectionCtrl.Width - m_SelectionCtrl.Caption.Width - UNIT_WIDTH
             m_SelectionCtrl.Location = New Drawing.Point(CTRL_LEFT, 50)
             Dim lselect As New System.Collections.ArrayList
-            lselect.Clear()
             m_SelectionCtrl.ComboBox.DataSource = lselect
             m_SelectionCtrl.Visible = False
             Me.ParamPanel.Controls.Add(m_SelectionCtrl)
@@ -301,10 +300,6 @@ Namespace Methods
         ''' write the editor value.
         ''' </summary>
         Protected Overrides Sub StateChanged(ByVal sender As CJaldetoButton, ByVal NewState As Int32)
-            Dim lselect As System.Collections.ArrayList
-            Dim lindex As Int32
-            Dim iCount As Int32
-
             ' Guards against state changes raised before the constructor has created the dynamic
             ' controls.
             If Not m_ComponentsInitialized Then
@@ -451,7 +446,6 @@ Namespace Methods
                     ' Replacing the DataSource resets the selection, so the index is saved and
                     ' restored.
                     Dim lindex As Integer = m_SelectionCtrl.ComboBox.SelectedIndex
-                    larrList.Clear()
                     ' Starts at row 1: row 0 supplies the caption, unlike Init_Ctrl_Screen, which
                     ' lists every non-zero row.
                     For lrowindex As Int32 = 1 To UBound(m_InitialCtrlTables(m_TableNo))
@@ -504,7 +498,6 @@ Namespace Methods
             m_SelectionCtrl.Enabled = True
             m_SelectionActive = False
             Dim lselect As New System.Collections.ArrayList
-            lselect.Clear()
             m_SelectionCtrl.ComboBox.DataSource = lselect
             m_SelectorOffset = 0
             m_Editor.Visible = False
@@ -551,12 +544,10 @@ Namespace Methods
             Dim iCtrl As Int32
             Dim sCtrl As String
             Dim larrList As New Collections.ArrayList
-            Dim CurrCtrl As CtrlTable
 
             m_Editor.Visible = False
             m_SelectionCtrl.Caption.Text = Me.Translator.GetEntry(CtlTblCmd(0).Label)
 
-            larrList.Clear()
             m_SelectorOffset = 0
             For iRow As Integer = 0 To UBound(CtlTblCmd)
                 sCtrl = CtlTblCmd(iRow).Ctrl
@@ -933,9 +924,9 @@ Namespace Methods
                             m_DelayTime = m_EndTime.ToFileTime - m_ActualTime.ToFileTime
 
                             m_ProgressCtrl.Visible = True
-                            m_ProgressCtrl.Maximum = CType(If(m_DelayTime < Integer.MaxValue, _
-                                                         CType(m_DelayTime, Int32), _
-                                                         Integer.MaxValue), Int32)
+                            m_ProgressCtrl.Maximum = If(m_DelayTime < Integer.MaxValue, _
+                                                        CInt(m_DelayTime), _
+                                                        Integer.MaxValue)
                             m_ProgressCtrl.Value = 0
                             OpenCommunication()
                             ' Polling of the state byte and the calibration bytes starts here and
@@ -972,10 +963,10 @@ Namespace Methods
                                     'Comparison of m_RemainingPeriod with ProgressBar.Maximum in order to check for the case that the remaining time period becomes lesser 
                                     'a small time period than the watch if (m_RemainingPeriod >>> ProgressBar.Maximum), but after some operations 
                                     'the remaining time period is less than the maximum time period
-                                    m_ProgressCtrl.Value = CType(CInt(If(m_RemainingPeriod < Integer.MaxValue AndAlso _
-                                                                      CInt(m_RemainingPeriod) <= m_ProgressCtrl.Maximum, _
-                                                                      CInt(m_RemainingPeriod), _
-                                                                      Integer.MaxValue)), Int32)
+                                    m_ProgressCtrl.Value = If(m_RemainingPeriod < Integer.MaxValue AndAlso _
+                                                              CInt(m_RemainingPeriod) <= m_ProgressCtrl.Maximum, _
+                                                              CInt(m_RemainingPeriod), _
+                                                              Integer.MaxValue)
 
                                     ' Bit &H40 of the state byte marks the delayed operation as
                                     ' finished. Until it is set, the whole group is polled again,

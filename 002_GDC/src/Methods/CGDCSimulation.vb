@@ -280,7 +280,7 @@ Friend Class CGDCSimulation
 
                             AppEnvironment.ShowMessage( _
                                                 String.Format(Translator.GetEntry("MSG_SelectorNotFound"), _
-                                                                SelectorArr(0).ToString()), _
+                                                                SelectorArr(0)), _
                                                 Translator.GetEntry("CAP_DTMMasterDataBaseError"), _
                                                 MessageBoxButtons.OK, _
                                                 MessageBoxIcon.Error, _
@@ -385,7 +385,6 @@ _putCheck:
 
         Dim tmp_args() As IKS.DTM.PrivateFunctions.IFunctionArgument
 
-        ReDim m_SimulationCtrls(0)
         ' ReDim to Count - 1 gives an empty array for zero values, so SetLanguage then loops no
         ' times. Collection indices start at 1, hence ctrlIndex = i - 1.
         ReDim m_SimulationCtrls(SV_Parameter.Count - 1)

@@ -234,9 +234,8 @@ Public Class CGdcRTCSetting
             'and an asynch event is raised for each control when the read or write is completed." 
             MyBase.ICommunication_ReadAsyncEvent(a_args)
             If Not Me.ICommunication Is Nothing Then
-                Dim tmpItem As String = a_args.Item
                 ' Only the clock item updates the date field and closes the connection.
-                If tmpItem = Me.FunctionArguments(0).CommunicationItem Then
+                If a_args.Item = Me.FunctionArguments(0).CommunicationItem Then
                     RTC_Read = True
                     ' The value comes from the argument, not from a_args, and is read only after
                     ' the base handler has run.
@@ -268,9 +267,7 @@ Public Class CGdcRTCSetting
             MyBase.ICommunication_WriteAsyncEvent(a_args)
 
             If Not Me.ICommunication Is Nothing Then
-                Dim tmpItem As String = a_args.Item
-
-                If tmpItem = Me.FunctionArguments(0).CommunicationItem Then
+                If a_args.Item = Me.FunctionArguments(0).CommunicationItem Then
                     Me.ICommunication.closeConnection()
                 End If
             End If

@@ -97,7 +97,7 @@ End_test:
                     ' An unknown selector only shows an error and does not make the group invalid.
                     If Not Found Then                                                                                          'If selector not found
                         l_index += 1                                                                                           'Inkrement index
-                        a_env.ShowMessage(String.Format(Translator.GetEntry("MSG_SelectorNotFound"), CStr(l_splitted_String(0).ToString)), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                        a_env.ShowMessage(String.Format(Translator.GetEntry("MSG_SelectorNotFound"), l_splitted_String(0)), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                     End If
                 End While
                 If IsValidArg Then                                                                                          'Found and valid, find start

@@ -133,7 +133,7 @@ Public Class CValidation
                         ' and skipped. It does not change the state of the parameter.
                         If Not IsSelectorAlreadyFound Then
                             ParameterIndex += 1
-                            a_env.ShowMessage(string.Format(Translator.GetEntry("MSG_SelectorNotFound"),ParameterDependencies(0).ToString), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                            a_env.ShowMessage(string.Format(Translator.GetEntry("MSG_SelectorNotFound"),ParameterDependencies(0)), Translator.GetEntry("CAP_DTMMasterDataBaseError"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                         End If
                         Try
                             ' Once the parameter is invalid, its remaining dependency entries are

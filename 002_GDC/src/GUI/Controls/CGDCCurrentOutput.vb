@@ -134,25 +134,17 @@ Public Class CGDCCurrentOutput
         If Polarity = ePolarity.AbsoluteValue Then
             If 0 <= RangeMinValue Then
                 Ret = GetCurrentValue(Math.Abs(RangeMinValue))
-                Ret = GetCurrentValue(Math.Abs(RangeMinValue))
             End If
         Else
             If 0 <= RangeMinValue Then
-                Ret = GetCurrentValue(RangeMinValue)
                 Ret = GetCurrentValue(RangeMinValue)
             End If
         End If
         If 0 >= RangeMaxValue Then
             Ret = GetCurrentValue(RangeMaxValue)
-            Ret = GetCurrentValue(RangeMaxValue)
         End If
 
         ' Clamping runs last, so a range-end current can never leave CurrentMin..CurrentMax.
-        If Ret >= CurrentMax Then
-            Ret = CurrentMax
-        ElseIf Ret <= CurrentMin Then
-            Ret = CurrentMin
-        End If
         If Ret >= CurrentMax Then
             Ret = CurrentMax
         ElseIf Ret <= CurrentMin Then
@@ -178,7 +170,6 @@ Public Class CGDCCurrentOutput
 
         Const Points As Integer = 320
         Dim DeltaX As Double
-        Dim Dist As Double
         Dim Xcur As Double
         Dim Ydist As Double
         Dim XMinScale As Double
