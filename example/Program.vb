@@ -52,7 +52,7 @@ Public Module Program
         Next
     End Sub
 
-    ''' <summary>D1-D3: installer registration, the frame's DTM object and its GUI control.</summary>
+    ''' <summary>Installer registration, the frame's DTM object and its GUI control.</summary>
     Private Sub RunDtm()
         ha45d903_1_00.CDtmGUIControl.RegisterFunction(GetType(ha45d903_1_00.CDtmGUIControl))
         PrintCatalogue()

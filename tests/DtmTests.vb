@@ -6,7 +6,7 @@ Imports ha45d903_1_00
 Public Class DtmTests
 
     <Fact>
-    Public Sub D1_RegisterAndUnregisterEnterAndRemoveTheHartDtm()
+    Public Sub RegisterAndUnregisterEnterAndRemoveTheHartDtm()
         CDtmGUIControl.RegisterFunction(GetType(CDtmGUIControl))
         Assert.Contains(New KeyValuePair(Of String, CRTRegisterServices.RTCommProtocolId)(GetType(CDtmGUIControl).FullName, CRTRegisterServices.RTCommProtocolId.crtProtocolHART), CRTRegisterServices.Catalogue())
         CDtmGUIControl.UnregisterFunction(GetType(CDtmGUIControl))
@@ -33,7 +33,7 @@ Public Class DtmTests
     End Function
 
     <Fact>
-    Public Sub D2_MainHandsItsFolderOnAndAboutShowsTheVersionOnceARuntimeContextIsSet()
+    Public Sub MainHandsItsFolderOnAndAboutShowsTheVersionOnceARuntimeContextIsSet()
         Dim dtm As New CDtmMain
         Assert.Equal(Path.GetDirectoryName(New Uri(GetType(CDtmMain).Assembly.CodeBase).LocalPath), dtm.InstallationPath)
         Assert.Equal("About IKS DTM|IKS DTM Version: ", AboutText(dtm))
@@ -42,7 +42,7 @@ Public Class DtmTests
     End Sub
 
     <Fact>
-    Public Sub D3_GuiControlIsShownAndGivesItsAssemblyName()
+    Public Sub GuiControlIsShownAndGivesItsAssemblyName()
         Using form As New Form, gui As New CDtmGUIControl
             form.Controls.Add(gui)
             form.Show()

@@ -1,12 +1,12 @@
 Imports System.IO
 
-''' <summary>The GDCLib functions F1-F16, called by name as the framework calls them.</summary>
+''' <summary>The GDCLib functions, called by name as the framework calls them.</summary>
 Public Class FunctionTests
 
     Private ReadOnly m_env As New TestEnvironment
 
     <Fact>
-    Public Sub F1_TemperatureConversionConvertsBothWays()
+    Public Sub TemperatureConversionConvertsBothWays()
         Assert.Equal("298.15", CallFunction("TemperatureConversion", Args("0", "25", "32", "%.2f"), m_env))
         Assert.Equal("25.00", CallFunction("TemperatureConversion", Args("1", "298.1500244", "32", "%.2f"), m_env))
         Assert.Equal("273.2", CallFunction("TemperatureConversion", Args("0", "32", "33", "%.1f"), m_env))
@@ -15,7 +15,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F1_TemperatureConversionRejectsUnknownUnitAndReportsMissingArguments()
+    Public Sub TemperatureConversionRejectsUnknownUnitAndReportsMissingArguments()
         Assert.Equal("", CallFunction("TemperatureConversion", Args("0", "25", "34", "%.2f"), m_env))
         Assert.Empty(m_env.Messages)
         Assert.Equal("", CallFunction("TemperatureConversion", Args("0", "25", "32"), m_env))
@@ -23,7 +23,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F2_RAW2StringDecodesHexAndEncodesTextSettingTheInvalidFlag()
+    Public Sub RAW2StringDecodesHexAndEncodesTextSettingTheInvalidFlag()
         Assert.Equal("ABC", CallFunction("RAW2String", Args("1", "410042435"), m_env))
         Dim a() As IFunctionArgument = Args("0", "AZ", "", "", "A..Z")
         a(2).ParameterFlags = TParameterFlags.IS_INVALID
@@ -35,13 +35,13 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F2_RAW2StringReportsCharactersAboveByte()
+    Public Sub RAW2StringReportsCharactersAboveByte()
         Assert.Equal("", CallFunction("RAW2String", Args("0", "€", "", "", "A..Z"), m_env))
         Assert.StartsWith("An Exception occured in Function GDCLib.RAW2String|", m_env.Messages.Single())
     End Sub
 
     <Fact>
-    Public Sub F3_CheckRangeTakesValidTextAndRefusesTooLongOrForeignText()
+    Public Sub CheckRangeTakesValidTextAndRefusesTooLongOrForeignText()
         Dim a() As IFunctionArgument = Args("414243", "", "5", "A..Z")
         Assert.True(CBool(CallFunction("CheckRange", a, m_env)))
         Assert.Equal("ABC", a(1).Value)
@@ -57,13 +57,13 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F4_SetRtcDateAndTimeDecodesAndEncodesTheClock()
+    Public Sub SetRtcDateAndTimeDecodesAndEncodesTheClock()
         Assert.Equal("2013-04-30 10:30", CallFunction("Set_RTC_Date_and_Time", Args("1", "DD07041E0A1E"), m_env))
         Assert.Equal("DD07041E0A1E0000", CallFunction("Set_RTC_Date_and_Time", Args("0", "2013-04-30 10:30"), m_env))
     End Sub
 
     <Fact>
-    Public Sub F4_SetRtcDateAndTimeFillsMissingFieldsAndReportsBadHex()
+    Public Sub SetRtcDateAndTimeFillsMissingFieldsAndReportsBadHex()
         Assert.Equal("2013-01-01 00:00", CallFunction("Set_RTC_Date_and_Time", Args("1", "DD"), m_env))
         Assert.Equal("0000000000000000", CallFunction("Set_RTC_Date_and_Time", Args("0", ""), m_env))
         Assert.Equal("", CallFunction("Set_RTC_Date_and_Time", Args("1", "ZZ07"), m_env))
@@ -71,7 +71,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F5_ConvertDateValuesConvertsBothWaysAndFallsBackToToday()
+    Public Sub ConvertDateValuesConvertsBothWaysAndFallsBackToToday()
         Assert.Equal("2013-03-05", CallFunction("ConvertDateValues", Args("1", "DD070305"), m_env))
         Assert.Equal("DD070305", CallFunction("ConvertDateValues", Args("0", "2013-3-5"), m_env))
         Assert.Equal(Now.ToString("yyyy-MM-dd"), CallFunction("ConvertDateValues", Args("1", "DD070D05"), m_env))
@@ -79,7 +79,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F6_CheckGdcDateRangeAcceptsModernDatesAndRefusesOldOrImpossibleOnes()
+    Public Sub CheckGdcDateRangeAcceptsModernDatesAndRefusesOldOrImpossibleOnes()
         Dim a() As IFunctionArgument = Args("DD070305")
         a(0).ParameterFlags = TParameterFlags.IS_INVALID
         a(0).ErrorMessage = "old"
@@ -97,7 +97,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F7_IsCorrectHartRevisionRefusesOlderRevisionsInTheFramesLanguage()
+    Public Sub IsCorrectHartRevisionRefusesOlderRevisionsInTheFramesLanguage()
         Dim a() As IFunctionArgument = Args("7")
         a(0).DefaultValue = "5"
         Assert.True(CBool(CallFunction("IsCorrectHARTRevision", a, m_env)))
@@ -108,7 +108,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F8_ValidateCNumberComparesOnlyWhenVerifyingOnline()
+    Public Sub ValidateCNumberComparesOnlyWhenVerifyingOnline()
         Dim a() As IFunctionArgument = Args("C1234", "C9999")
         m_env.CurrentAction = TCurrentAction.VerifyOnline
         Assert.False(CBool(CallFunction("ValidateCNumber", a, m_env)))
@@ -130,7 +130,7 @@ Public Class FunctionTests
     End Function
 
     <Fact>
-    Public Sub F9_GdcParameterValidationShowsOnlyParametersWhoseDependenciesHold()
+    Public Sub GdcParameterValidationShowsOnlyParametersWhoseDependenciesHold()
         Dim a() As IFunctionArgument = ValidationArgs("P1", "S1;1,2", "S2;7", "P2", "S1;3", "P3")
         a(8).TreeItemFlags = TTreeItemFlags.Visible
         Assert.True(CBool(CallFunction("GDCParameterValidation", a, m_env)))
@@ -141,7 +141,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F9_GdcParameterValidationReportsUnknownSelectorsAndMalformedEntries()
+    Public Sub GdcParameterValidationReportsUnknownSelectorsAndMalformedEntries()
         Dim a() As IFunctionArgument = ValidationArgs("P1", "S9;1")
         Assert.True(CBool(CallFunction("GDCParameterValidation", a, m_env)))
         Assert.Equal(TTreeItemFlags.Visible, a(5).TreeItemFlags)
@@ -158,7 +158,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F10_FunctionAllowedAndFunctionAllowed2ShowTheGivenMessageWhenRefusing()
+    Public Sub FunctionAllowedAndFunctionAllowed2ShowTheGivenMessageWhenRefusing()
         Assert.True(CBool(CallFunction("FunctionAllowed", Args("x", "text", "caption"), m_env)))
         Assert.False(CBool(CallFunction("FunctionAllowed", Args("", "text", "caption"), m_env)))
         Assert.True(CBool(CallFunction("FunctionAllowed2", Args("1", "text2", "caption2"), m_env)))
@@ -167,14 +167,14 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F11_SetFlagSetsTheBit()
+    Public Sub SetFlagSetsTheBit()
         Dim a() As IFunctionArgument = Args("5", "3")
         Assert.True(CBool(CallFunction("SetFlag", a, m_env)))
         Assert.Equal(13, a(0).IntValue)
     End Sub
 
     <Fact>
-    Public Sub F12_CheckCtProtectionRefusesALockedDeviceOnlyWhenVerifyingOnline()
+    Public Sub CheckCtProtectionRefusesALockedDeviceOnlyWhenVerifyingOnline()
         m_env.CurrentAction = TCurrentAction.Online
         Assert.True(CBool(CallFunction("CheckCTProtection", Args("128"), m_env)))
         m_env.CurrentAction = TCurrentAction.VerifyOnline
@@ -184,7 +184,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F13_CopyDependentValueAndCopyValueToDependentObjectFollowTheDataModel()
+    Public Sub CopyDependentValueAndCopyValueToDependentObjectFollowTheDataModel()
         Dim a() As IFunctionArgument = Args("33", "TemperatureUnitMap", "", "C", "F", "K")
         Assert.True(CBool(CallFunction("CopyDependentValue", a, m_env)))
         Assert.Equal("F", a(2).Value)
@@ -197,7 +197,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F13_CopyDependentValueReportsAMissingModelOrTable()
+    Public Sub CopyDependentValueReportsAMissingModelOrTable()
         Assert.False(CBool(CallFunction("CopyDependentValue", Args("33", "NoSuchTable", ""), m_env)))
         Assert.StartsWith("Exception occured in Function CopyDependentValue|", m_env.Messages.Single())
         m_env.Messages.Clear()
@@ -207,7 +207,7 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F14_ResetModifiedFlagClearsOnlyTheModifiedFlag()
+    Public Sub ResetModifiedFlagClearsOnlyTheModifiedFlag()
         Dim a() As IFunctionArgument = Args("1")
         a(0).ParameterFlags = TParameterFlags.Modified Or TParameterFlags.IS_INVALID
         Assert.Equal("", CallFunction("ResetModifiedFlag", a, m_env))
@@ -215,14 +215,14 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
-    Public Sub F15_ByteArrayToHexStringGroupsByFourOnlyWhenShown()
+    Public Sub ByteArrayToHexStringGroupsByFourOnlyWhenShown()
         Assert.Equal("1234 5678 9", CallFunction("ByteArrayToHexString", Args("1", "123456789"), m_env))
         Assert.Equal("1234 5678", CallFunction("ByteArrayToHexString", Args("1", "12345678"), m_env))
         Assert.Equal("", CallFunction("ByteArrayToHexString", Args("0", "123456789"), m_env))
     End Sub
 
     <Fact>
-    Public Sub F16_LeapYearFollowsTheGregorianRule()
+    Public Sub LeapYearFollowsTheGregorianRule()
         Assert.Equal({True, False, True, False}, Array.ConvertAll({2000, 1900, 2024, 2023}, Function(y) GDC.Tools.CGDCDataModelUtils.leap_year(y)))
     End Sub
 

@@ -1,6 +1,6 @@
 Imports JALDETO.GUI
 
-''' <summary>The methods G5-G7 and the language switch L1, shown and driven as the frame does.</summary>
+''' <summary>The clock, counter reset and HART unit methods and the language switch, shown and driven as the frame does.</summary>
 Public Class MethodTests
 
     Private Shared Function ClockArgs() As IFunctionArgument()
@@ -8,7 +8,7 @@ Public Class MethodTests
     End Function
 
     <Fact>
-    Public Sub G5_RtcSettingReadsTheClockAndStoresTheEnteredDate()
+    Public Sub RtcSettingReadsTheClockAndStoresTheEnteredDate()
         Using host As New MethodHost("Methods.CGdcRTCSetting", ClockArgs(), "RTC_RAW" & vbTab & "E8070C100E05")
             Dim clock As TextBox = host.Find(Of TextBox)("C1DateEdit")
             Assert.True(host.WaitFor(Function() clock.Text = "2024-12-16 14:05"))
@@ -30,7 +30,7 @@ Public Class MethodTests
     End Sub
 
     <Fact>
-    Public Sub G5_RtcSettingWritesNothingWhenTheUserAnswersNo()
+    Public Sub RtcSettingWritesNothingWhenTheUserAnswersNo()
         Using host As New MethodHost("Methods.CGdcRTCSetting", ClockArgs(), "RTC_RAW" & vbTab & "E8070C100E05")
             host.Settle()
             host.Env.Answers.Enqueue(DialogResult.No)
@@ -41,7 +41,7 @@ Public Class MethodTests
     End Sub
 
     <Fact>
-    Public Sub G5_RtcSettingIsDisabledWithoutConnection()
+    Public Sub RtcSettingIsDisabledWithoutConnection()
         Using host As New MethodHost("Methods.CGdcRTCSetting", ClockArgs())
             Assert.False(host.Find(Of Button)("BtnApply").Enabled)
             Assert.False(host.Find(Of Button)("BtnReadDateFromDevice").Enabled)
@@ -50,7 +50,7 @@ Public Class MethodTests
     End Sub
 
     <Fact>
-    Public Sub G5_RtcSettingReportsADeviceErrorAndClosesTheConnection()
+    Public Sub RtcSettingReportsADeviceErrorAndClosesTheConnection()
         Using host As New MethodHost("Methods.CGdcRTCSetting", ClockArgs(), "OTHER" & vbTab & "1")
             Assert.True(host.WaitFor(Function() host.Env.Messages.Count = 1))
             Assert.StartsWith("Communication Error|Error reading/writing RTC_RAW" & vbCrLf & "Response Code: 2", host.Env.Messages(0))
@@ -59,7 +59,7 @@ Public Class MethodTests
     End Sub
 
     <Fact>
-    Public Sub G6_ResetCounterWritesOneThenZeroAndClosesTheConnection()
+    Public Sub ResetCounterWritesOneThenZeroAndClosesTheConnection()
         Using host As New MethodHost("Methods.CGdcResetPBCounter", {Arg("TOT", "0", "TOT_RESET")}, "TOT_RESET" & vbTab & "5")
             Assert.Equal(1, host.Arguments(0).IntValue)
             host.Click("CJaldetoButtonReset")
@@ -70,7 +70,7 @@ Public Class MethodTests
     End Sub
 
     <Fact>
-    Public Sub G6_ResetCounterDoesNothingOnNoAndIsDisabledOffline()
+    Public Sub ResetCounterDoesNothingOnNoAndIsDisabledOffline()
         Using host As New MethodHost("Methods.CGdcResetPBCounter", {Arg("TOT", "0", "TOT_RESET")}, "TOT_RESET" & vbTab & "5")
             host.Env.Answers.Enqueue(DialogResult.No)
             host.Click("CJaldetoButtonReset")
@@ -104,17 +104,17 @@ Public Class MethodTests
     End Function
 
     <Fact>
-    Public Sub G7_HartUnitsTakeTheDisplayUnits()
+    Public Sub HartUnitsTakeTheDisplayUnits()
         Assert.Equal({"FLOW_32=17", "TEMP_32=32"}, AdaptUnits("0"))
     End Sub
 
     <Fact>
-    Public Sub G7_HartUnitsTakeTheDefaultsMatchedBy37For32()
+    Public Sub HartUnitsTakeTheDefaultsMatchedBy37For32()
         Assert.Equal({"FLOW_32=19", "TEMP_32=33"}, AdaptUnits("1"))
     End Sub
 
     <Fact>
-    Public Sub L1_SetLanguageTranslatesCaptionsAndMessages()
+    Public Sub SetLanguageTranslatesCaptionsAndMessages()
         Using host As New MethodHost("Methods.CGdcRTCSetting", ClockArgs(), "RTC_RAW" & vbTab & "E8070C100E05")
             host.Settle()
             Dim method As CJaldetoAuxGUIMethod = DirectCast(host.Method.ExternControl, CJaldetoAuxGUIMethod)

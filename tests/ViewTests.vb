@@ -2,7 +2,7 @@ Imports C1.Win.C1Chart
 Imports JALDETO.Methods
 Imports JALDETO.TrendViewer
 
-''' <summary>Measured values G8, trend values G9 and the current output chart G10.</summary>
+''' <summary>Measured values, trend values and the current output chart.</summary>
 Public Class ViewTests
 
     ''' <summary>a(0), one selector, and three groups of 8: for mode 1, for mode 2, for an unknown selector.</summary>
@@ -31,7 +31,7 @@ Public Class ViewTests
     End Function
 
     <Fact>
-    Public Sub G8_MeasuredValuesShowTheGroupsWhoseDependenciesHoldAndKeepUnknownOnes()
+    Public Sub MeasuredValuesShowTheGroupsWhoseDependenciesHoldAndKeepUnknownOnes()
         Using host As New MethodHost("Methods.CGDCMeasuredValues", GroupArgs(), ModeTwoDevice)
             Dim view As CMeasurementValue = DirectCast(host.Method.ExternControl, CMeasurementValue)
             Assert.Equal("MV FLOW FLOW_MODE PRESS PRESS_MODE", Shown(view))
@@ -42,7 +42,7 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub G8_MeasuredValues2RebuildForTheSelectorTheDeviceAnswers()
+    Public Sub MeasuredValues2RebuildForTheSelectorTheDeviceAnswers()
         Using host As New MethodHost("CGDCMeasuredValues2", GroupArgs(), ModeTwoDevice)
             Assert.True(host.WaitFor(Function() Shown(ViewIn(host)) = "MV TEMP TEMP_MODE PRESS PRESS_MODE"))
             Assert.True(ViewIn(host).Enabled)
@@ -52,7 +52,7 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub G8_MeasuredValues2AsksBeforeClosingDuringTheFirstReadAndNoKeepsItOpen()
+    Public Sub MeasuredValues2AsksBeforeClosingDuringTheFirstReadAndNoKeepsItOpen()
         Using host As New MethodHost("CGDCMeasuredValues2", GroupArgs(), ModeTwoDevice)
             host.Device.openConnection()
             host.Env.Answers.Enqueue(DialogResult.No)
@@ -63,7 +63,7 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub G9_TrendValuesKeepEveryUpdate()
+    Public Sub TrendValuesKeepEveryUpdate()
         Using host As New MethodHost("Methods.CGDCTrendValues", GroupArgs(), ModeTwoDevice)
             Dim trend As CTrendViewer = DirectCast(host.Method.ExternControl, CTrendViewer)
             ' A column of the device's values for each of two rounds, then one for the frame's update.
@@ -78,7 +78,7 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub G9_TrendValues2RebuildForTheSelectorAndYesClosesTheConnectionDuringTheFirstRead()
+    Public Sub TrendValues2RebuildForTheSelectorAndYesClosesTheConnectionDuringTheFirstRead()
         Using host As New MethodHost("CGDCTrendValues2", GroupArgs(), ModeTwoDevice)
             Assert.True(host.WaitFor(Function() Shown(ViewIn(host)) = "MV TEMP TEMP_MODE PRESS PRESS_MODE"))
             Assert.IsType(Of CTrendViewer)(ViewIn(host))
@@ -102,7 +102,7 @@ Public Class ViewTests
     End Function
 
     <Fact>
-    Public Sub G10_CurrentOutputDrawsTheCurrentForEachPolarity()
+    Public Sub CurrentOutputDrawsTheCurrentForEachPolarity()
         Using output As New GDC.GUI.Controls.CGDCCurrentOutput
             Assert.Equal(5, DirectCast(output.Controls(0), C1Chart).ChartGroups(0).ChartData.SeriesList.Count)
             Assert.Equal({8.8, 15.2}, {CurrentAt(output, -2), CurrentAt(output, 2)})
@@ -116,7 +116,7 @@ Public Class ViewTests
     End Sub
 
     <Fact>
-    Public Sub G10_CurrentOutputHoldsTheLowFlowCutoffAndTheRangeEndsAndClamps()
+    Public Sub CurrentOutputHoldsTheLowFlowCutoffAndTheRangeEndsAndClamps()
         Using output As New GDC.GUI.Controls.CGDCCurrentOutput
             Assert.Equal({12.0, 12.0}, {CurrentAt(output, 0.05), CurrentAt(output, 0.2, 1)})
             Assert.InRange(CurrentAt(output, 0.2), 12.2, 12.5)

@@ -1,7 +1,7 @@
 Imports GDC.GUI.Controls
 Imports JALDETO.GUI.Controls
 
-''' <summary>Simulation G1-G2, calibration G3 and device detection G4, driven as the user drives them.</summary>
+''' <summary>Simulation, calibration and device detection, driven as the user drives them.</summary>
 Public Class WizardTests
 
     Private Shared Function Bar(ByVal a_host As MethodHost) As CJaldetoProgressBar
@@ -29,7 +29,7 @@ Public Class WizardTests
     End Function
 
     <Fact>
-    Public Sub G1_SimulationShowsTheBlocksWhoseDependenciesHoldAndWritesTheEntryOnce()
+    Public Sub SimulationShowsTheBlocksWhoseDependenciesHoldAndWritesTheEntryOnce()
         Using host As New MethodHost("Methods.CGDCSimulation", SimulationArgs(FlowBlock, TemperatureBlock, PressureBlock).ToArray(), SimulationDevice)
             Dim shown() As CSimulationParamControl = Blocks(host)
             Assert.Equal({"36.00", "26.8"}, shown.Select(Function(b) b.ParamCtr.Controls.OfType(Of TextBox)().Single().Text))
@@ -45,7 +45,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G1_ContinuousSimulationWritesAgainUntilStop()
+    Public Sub ContinuousSimulationWritesAgainUntilStop()
         Using host As New MethodHost("Methods.CGDCSimulation", SimulationArgs(FlowBlock, TemperatureBlock).ToArray(), SimulationDevice)
             Dim shown() As CSimulationParamControl = Blocks(host)
             shown(1).SimulationButton.PerformClick()
@@ -62,7 +62,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G1_SimulationRefusesAnInvalidEntryReportsBadDependenciesAndEndsOnAWriteError()
+    Public Sub SimulationRefusesAnInvalidEntryReportsBadDependenciesAndEndsOnAWriteError()
         Dim args As List(Of IFunctionArgument) = SimulationArgs(FlowBlock, TemperatureBlock)
         args(5).Value = "SEL_GONE;1"
         args(16).Value = "SEL_MODE"
@@ -88,7 +88,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G2_Simulation2EnablesAfterTheFirstReadRebuildsForTheSelectorAndWrites()
+    Public Sub Simulation2EnablesAfterTheFirstReadRebuildsForTheSelectorAndWrites()
         Dim args As List(Of IFunctionArgument) = SimulationArgs(FlowBlock, TemperatureBlock, PressureBlock, {"SEL_MODE;2", "104;X", "1", "%.1f", "", "1", "SIM_BAD", "False"})
         args.AddRange({Arg("", "SJ_PARAM_START"), Arg("MODE_R", "1", "MODE"), Arg("", "SJ_PARAM_END")})
         Using host As New MethodHost("CGDCSimulation2", args.ToArray(), SimulationDevice)
@@ -133,7 +133,7 @@ Public Class WizardTests
     End Function
 
     <Fact>
-    Public Sub G3_CalibrationReadsTheChosenObjectIntoTheEditorAndWritesTheEditedValue()
+    Public Sub CalibrationReadsTheChosenObjectIntoTheEditorAndWritesTheEditedValue()
         Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H11;LBL_Zero;ZERO_READ;;;;", "H31;LBL_Span;SPAN_READ;SPAN_COPY;;;8"), CalibrationDevice)
             RunRow(host, 0)
             Assert.Equal("0.75", Editor(host).Value)
@@ -148,7 +148,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G3_CalibrationCopiesObject1ToObject2AndRefusesAnInvalidValue()
+    Public Sub CalibrationCopiesObject1ToObject2AndRefusesAnInvalidValue()
         Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H11;LBL_Zero;ZERO_READ;;;;", "H31;LBL_Span;SPAN_READ;SPAN_COPY;;;8"), CalibrationDevice)
             RunRow(host, 1)
             Assert.Equal({"SPAN_COPY=12.25"}, host.Writes)
@@ -163,7 +163,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G3_CalibrationFollowUpStepsStoreAndExitOrResetOrMoveToTheSecondTable()
+    Public Sub CalibrationFollowUpStepsStoreAndExitOrResetOrMoveToTheSecondTable()
         Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H12;LBL_Store;ZERO_READ;;;;", "H13;LBL_Exit;SPAN_READ;;;;"), CalibrationDevice)
             RunRow(host, 0)
             Assert.True(host.WaitFor(Function() host.Writes.Count = 1))
@@ -184,7 +184,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G3_CalibrationPollsADelayedAnswerAndShowsBusyAndTimeout()
+    Public Sub CalibrationPollsADelayedAnswerAndShowsBusyAndTimeout()
         Using host As New MethodHost("Methods.CGDCCalibration", CalibrationArgs("H00;LBL_Choose;;;;;", "H11;LBL_Slow;SLOW_READ;;;;", "H11;LBL_Busy;BUSY_READ;;;;", "H11;LBL_Long;LONG_READ;;;;"), CalibrationDevice)
             RunRow(host, 0)
             Assert.True(host.WaitFor(Function() Editor(host).Visible))
@@ -222,7 +222,7 @@ Public Class WizardTests
     End Function
 
     <Fact>
-    Public Sub G4_DeviceDetectionTakesThePresetValuesThatTheNumberSelects()
+    Public Sub DeviceDetectionTakesThePresetValuesThatTheNumberSelects()
         Using host As New MethodHost("Methods.CDeviceDetection", DetectionArgs("C"))
             Dim updates As Integer = 0
             AddHandler host.Method.updateDataEvent, Sub(s, e) updates += 1
@@ -233,7 +233,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G4_DeviceDetectionGoesBackWhenTheNumberIsTooShortOrFitsNoOption()
+    Public Sub DeviceDetectionGoesBackWhenTheNumberIsTooShortOrFitsNoOption()
         Using host As New MethodHost("Methods.CDeviceDetection", DetectionArgs("C"))
             Assert.Equal("C number is too short or fits no option.", Detect(host, "C12"))
             Assert.Equal(1, Bar(host).State)
@@ -244,7 +244,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub G4_AVNumberSetsTheFeaturesOfTheCNumber()
+    Public Sub AVNumberSetsTheFeaturesOfTheCNumber()
         Using host As New MethodHost("Methods.CDeviceDetection", DetectionArgs("CG"))
             Detect(host, "CG00004" & "00" & "5" & "0000" & "QRS" & "00000000000")
             Assert.Equal("C0000G1QRS", host.Arguments(2).Value)
