@@ -258,7 +258,7 @@ Friend Class CGDCSimulation2
             ' Buttons stay disabled until the first CommTransactionsFinished has read the
             ' selectors.
             m_SimulationCtrls(j).SimulationButton.Enabled = m_Initial_Selectors_readout_finished
-            m_SimulationCtrls(j).SimButton.TranslatorKey = "CAP_BtnStart"
+            m_SimulationCtrls(j).SimulationButton.TranslatorKey = "CAP_BtnStart"
             Translator.RegisterCtrl(m_SimulationCtrls(j).SimulationButton)
             AddHandler m_SimulationCtrls(j).KeyPressed, AddressOf m_SimulationCtrl_Button_KeyPressed
             AddHandler m_SimulationCtrls(j).DataChangedByUser, AddressOf m_SimulationCtrl_ParamCtr_DataChangedByUser

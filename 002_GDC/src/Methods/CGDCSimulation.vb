@@ -430,7 +430,7 @@ _putCheck:
             m_SimulationCtrls(ctrlIndex).Continuously = DirectCast(SV_Parameter(i), ParamType).continuously
             m_SimulationCtrls(ctrlIndex).Visible = True
 
-            m_SimulationCtrls(ctrlIndex).SimButton.TranslatorKey = "CAP_BtnStart"
+            m_SimulationCtrls(ctrlIndex).SimulationButton.TranslatorKey = "CAP_BtnStart"
             Translator.RegisterCtrl(m_SimulationCtrls(ctrlIndex).SimulationButton)
 
             AddHandler m_SimulationCtrls(ctrlIndex).KeyPressed, AddressOf m_SimulationCtrl_Button_KeyPressed

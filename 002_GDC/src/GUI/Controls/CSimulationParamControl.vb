@@ -34,15 +34,6 @@ Public Class CSimulationParamControl
         Me.Size = New System.Drawing.Size(600, 60)
     End Sub
 
-    ''' <summary>
-    ''' The start/stop button under its other name.
-    ''' </summary>
-    Public ReadOnly Property SimButton() As JALDETO.GUI.Controls.CJaldetoButton
-        Get
-            Return Me.SimulationButton
-        End Get
-    End Property
-
     Private Sub SimulationButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SimulationButton.Click
         RaiseEvent KeyPressed(Me)
     End Sub
