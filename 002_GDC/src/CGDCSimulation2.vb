@@ -263,8 +263,8 @@ Friend Class CGDCSimulation2
             AddHandler m_SimulationCtrls(j).KeyPressed, AddressOf m_SimulationCtrl_Button_KeyPressed
             AddHandler m_SimulationCtrls(j).DataChangedByUser, AddressOf m_SimulationCtrl_ParamCtr_DataChangedByUser
             ParamPanel.Controls.Add(m_SimulationCtrls(j))
-            ' Controls stack down from Y 40 with a 5 pixel gap. With 30-pixel controls the tops
-            ' are 40, 75 and 110.
+            ' Controls stack down from Y 40 with a 5 pixel gap. With 60-pixel controls the tops
+            ' are 40, 105 and 170.
             loc.Y += m_SimulationCtrls(j).Height + SV_PARAM_DIST
         Next
     End Sub
