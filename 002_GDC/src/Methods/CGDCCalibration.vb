@@ -45,7 +45,7 @@ Namespace Methods
         Private m_KalRückgabeWert(3) As Byte
 
         '------------------------------
-        ' table of control waordes
+        ' table of control words
         '------------------------------
         Private m_InitialCtrlTables(1)() As CtrlTable
         Private m_ActiveCtrlTables(1) As CtrlTable
@@ -82,7 +82,7 @@ Namespace Methods
             Me.Translator.RunTranslation(Me.AppEnvironment.Language)
 
             '------------------------------
-            ' read initial control waordes
+            ' read initial control words
             ' from function arguments
             '------------------------------
             Dim CtrlTableRow As Integer = 0
