@@ -297,11 +297,11 @@ Friend Class CGDCSimulation2
     ''' offsets from it.
     ''' </summary>
     Private Shared Function NewSimValue(ByVal index As Integer, ByVal m_Args() As IKS.DTM.PrivateFunctions.IFunctionArgument) As ParamType
-        'Returns one selector
+        'Returns one simulation value
         Dim IDInfo() As String
         Dim Temp_SV As ParamType = Nothing
         Dim determ_SV As Integer = 0
-        'Splits up the selector ID into parts of one selector
+        'Splits up the value's ID into its parts
         IDInfo = m_Args(SV_VALUE_OFFSET + index).ID.Split(";"c)
         ' Accepts an ID with one part, or with three parts whose middle part is "_PARAMETER". The
         ' first part must be an integer or CInt throws.
